@@ -1,5 +1,7 @@
 using System;
 using System.IO;
+using System.Linq;
+using System.Xml;
 
 namespace AdaptadorCFD
 {
@@ -153,6 +155,7 @@ namespace AdaptadorCFD
                     Impuestos impuestos = ((ComprobanteCFD)nuevoComprobante).Impuestos;
                     this.PasarDatosImpuestos(ref impuestos);
                     ((ComprobanteCFD)nuevoComprobante).Addenda = ((ComprobanteDotnetXML)this.Comprobante).Addenda;
+                    this.PasarDatosComplementos(ref nuevoComprobante);
                     return;
                 }
             }
@@ -181,6 +184,8 @@ namespace AdaptadorCFD
                 else if (this.Comprobante.GetType() == typeof(ComprobanteDotnetXML))
                 {
                     this.PasarDatosBase(ref nuevoComprobante);
+                    ((ComprobanteCFDI)nuevoComprobante).Moneda = ((ComprobanteDotnetXML)this.Comprobante).Moneda;
+                    ((ComprobanteCFDI)nuevoComprobante).TipoDeCambio = ((ComprobanteDotnetXML)this.Comprobante).TipoDeCambio;
                     Emisor cfdiEmisor = ((ComprobanteCFDI)nuevoComprobante).Emisor;
                     this.PasarDatosEmisor(ref cfdiEmisor);
                     Receptor cfdiReceptor = ((ComprobanteCFDI)nuevoComprobante).Receptor;
@@ -200,6 +205,7 @@ namespace AdaptadorCFD
                     Impuestos impuestos = ((ComprobanteCFDI)nuevoComprobante).Impuestos;
                     this.PasarDatosImpuestos(ref impuestos);
                     ((ComprobanteCFDI)nuevoComprobante).Addenda = ((ComprobanteDotnetXML)this.Comprobante).Addenda;
+                    this.PasarDatosComplementos(ref nuevoComprobante);
                     return;
                 }
             }
@@ -208,7 +214,7 @@ namespace AdaptadorCFD
                 if (this.Comprobante.GetType() == typeof(ComprobanteCFD))
                 {
                     // CFD to DotnetXML: Moneda and TipoCambio are not carried over in this branch.
-                    // Complemento is not copied either; only Addenda is.
+                    // Of the Complemento only the donee complement is carried, as Donatarias.
                     this.PasarDatosBase(ref nuevoComprobante);
                     Emisor cfdiEmisor = ((ComprobanteDotnetXML)nuevoComprobante).Emisor;
                     this.PasarDatosEmisor(ref cfdiEmisor);
@@ -229,6 +235,7 @@ namespace AdaptadorCFD
                     Impuestos impuestos = ((ComprobanteDotnetXML)nuevoComprobante).Impuestos;
                     this.PasarDatosImpuestos(ref impuestos);
                     ((ComprobanteDotnetXML)nuevoComprobante).Addenda = ((ComprobanteCFD)this.Comprobante).Addenda;
+                    this.PasarDatosComplementos(ref nuevoComprobante);
                     return;
                 }
                 else if (this.Comprobante.GetType() == typeof(ComprobanteCFDI))
@@ -259,6 +266,7 @@ namespace AdaptadorCFD
                     Impuestos impuestos = ((ComprobanteDotnetXML)nuevoComprobante).Impuestos;
                     this.PasarDatosImpuestos(ref impuestos);
                     ((ComprobanteDotnetXML)nuevoComprobante).Addenda = ((ComprobanteCFDI)this.Comprobante).Addenda;
+                    this.PasarDatosComplementos(ref nuevoComprobante);
                     return;
                 }
                 else if (this.Comprobante.GetType() == typeof(ComprobanteDotnetXML))
@@ -271,24 +279,80 @@ namespace AdaptadorCFD
         }
 
         /// <summary>
-        /// Assumes the source is a ComprobanteCFDI whose Complemento has at least one element in
-        /// Any. Otherwise the cast or the index throws. donatarias is never null, so it is always
-        /// assigned, empty when the first element is not donat:Donatarias.
+        /// From a CFD or CFDI, the donat:Donatarias element of the Complemento becomes Donatarias.
+        /// From DotnetXML, Donatarias and the line items' local taxes become the donat:Donatarias
+        /// and implocal:ImpuestosLocales elements of the Complemento.
         /// </summary>
         private void PasarDatosComplementos(ref ComprobanteBase nuevoComprobante)
         {
-            Complemento complemento;
-            ComplementoDonatarias donatarias = new ComplementoDonatarias();
-            complemento = ((ComprobanteCFDI)this.Comprobante).Complemento;
-            if (complemento.Any[0].Name == "donat:Donatarias")
+            if (this.Comprobante is ComprobanteDotnetXML)
             {
-                donatarias.NoAutorizacion = complemento.Any[0].GetAttribute("noAutorizacion");
-                donatarias.FechaAutorizacion = complemento.Any[0].GetAttribute("fechaAutorizacion");
+                PasarComplementosSAT((ComprobanteDotnetXML)this.Comprobante, (ComprobanteSAT)nuevoComprobante);
+                return;
+            }
+            Complemento complemento;
+            ComplementoDonatarias donatarias = null;
+            complemento = ((ComprobanteSAT)this.Comprobante).Complemento;
+            XmlElement donat = complemento == null || complemento.Any == null ? null : complemento.Any.FirstOrDefault(x => x.Name == "donat:Donatarias");
+            if (donat != null)
+            {
+                donatarias = new ComplementoDonatarias();
+                donatarias.Version = donat.GetAttribute("version");
+                donatarias.NoAutorizacion = donat.GetAttribute("noAutorizacion");
+                donatarias.FechaAutorizacion = donat.GetAttribute("fechaAutorizacion");
+                donatarias.Leyenda = donat.GetAttribute("leyenda");
             }
             if (donatarias != null)
             {
                 ((ComprobanteDotnetXML)nuevoComprobante).Donatarias = donatarias;
             }
+        }
+
+        private static void PasarComplementosSAT(ComprobanteDotnetXML origen, ComprobanteSAT nuevoComprobante)
+        {
+            XmlDocument doc = new XmlDocument();
+            var elementos = new System.Collections.Generic.List<XmlElement>();
+            if (origen.Donatarias != null)
+            {
+                elementos.Add(CrearElemento(doc, "donat", "Donatarias", "http://www.sat.gob.mx/donat",
+                    "version", origen.Donatarias.Version ?? "1.1", "noAutorizacion", origen.Donatarias.NoAutorizacion,
+                    "fechaAutorizacion", origen.Donatarias.FechaAutorizacion, "leyenda", origen.Donatarias.Leyenda));
+            }
+            // A local tax whose type names a withholding goes to RetencionesLocales, any other to
+            // TrasladosLocales.
+            var locales = (origen.Conceptos ?? new ConceptoDotnetXML[0]).Where(c => c.ImpuestosLocales != null)
+                .SelectMany(c => c.ImpuestosLocales).Where(i => i != null).ToList();
+            if (locales.Count > 0)
+            {
+                Func<ImpuestoLocal, bool> esRetencion = i => (i.Tipo ?? "").ToUpperInvariant().StartsWith("RET");
+                XmlElement implocal = CrearElemento(doc, "implocal", "ImpuestosLocales", "http://www.sat.gob.mx/implocal", "version", "1.0",
+                    "TotaldeRetenciones", locales.Where(esRetencion).Sum(i => i.Importe).ToString("0.00"),
+                    "TotaldeTraslados", locales.Where(i => !esRetencion(i)).Sum(i => i.Importe).ToString("0.00"));
+                foreach (ImpuestoLocal local in locales)
+                {
+                    string tipo = esRetencion(local) ? "Retencion" : "Traslado";
+                    implocal.AppendChild(CrearElemento(doc, "implocal", tipo + "esLocales", "http://www.sat.gob.mx/implocal",
+                        esRetencion(local) ? "ImpLocRetenido" : "ImpLocTrasladado", local.Nombre ?? local.Tipo,
+                        "Tasade" + tipo, local.Tasa.ToString("0.00"), "Importe", local.Importe.ToString("0.00")));
+                }
+                elementos.Add(implocal);
+            }
+            nuevoComprobante.Complemento = new Complemento { Any = elementos.Count > 0 ? elementos.ToArray() : null };
+        }
+
+        /// <summary>
+        /// An element of a complement, with the attributes given as name and value pairs; empty
+        /// values are left out.
+        /// </summary>
+        private static XmlElement CrearElemento(XmlDocument doc, string prefijo, string nombre, string espacio, params string[] atributos)
+        {
+            XmlElement elemento = doc.CreateElement(prefijo, nombre, espacio);
+            for (int i = 0; i + 1 < atributos.Length; i += 2)
+            {
+                if (!string.IsNullOrEmpty(atributos[i + 1]))
+                    elemento.SetAttribute(atributos[i], atributos[i + 1]);
+            }
+            return elemento;
         }
 
         /// <summary>
@@ -343,6 +407,11 @@ namespace AdaptadorCFD
             emisor.Nombre = comprobanteEmisor.Nombre;
             emisor.RFC = comprobanteEmisor.RFC;
             emisor.Regimen = comprobanteEmisor.Regimen;
+            UbicacionFiscal expedidoEn = comprobanteEmisor is EmisorSAT ? ((EmisorSAT)comprobanteEmisor).ExpedidoEn : (UbicacionFiscal)((EmisorDotnetXML)comprobanteEmisor).ExpedidoEn;
+            if (emisor is EmisorSAT)
+                ((EmisorSAT)emisor).ExpedidoEn = expedidoEn == null ? null : CopiarUbicacion(expedidoEn, new Ubicacion());
+            else
+                ((EmisorDotnetXML)emisor).ExpedidoEn = expedidoEn == null ? null : CopiarUbicacion(expedidoEn, new UbicacionDotnetXML());
         }
 
         /// <summary>
@@ -394,16 +463,25 @@ namespace AdaptadorCFD
                 }
             }
             // The target Domicilio must be non-null. Both receiver constructors create one.
-            domicilioReceptor.Calle = domicilioComprobanteReceptor.Calle;
-            domicilioReceptor.CodigoPostal = domicilioComprobanteReceptor.CodigoPostal;
-            domicilioReceptor.Colonia = domicilioComprobanteReceptor.Colonia;
-            domicilioReceptor.Estado = domicilioComprobanteReceptor.Estado;
-            domicilioReceptor.Localidad = domicilioComprobanteReceptor.Localidad;
-            domicilioReceptor.Municipio = domicilioComprobanteReceptor.Municipio;
-            domicilioReceptor.NoExterior = domicilioComprobanteReceptor.NoExterior;
-            domicilioReceptor.NoInterior = domicilioComprobanteReceptor.NoInterior;
-            domicilioReceptor.Pais = domicilioComprobanteReceptor.Pais;
-            domicilioReceptor.Referencia = domicilioComprobanteReceptor.Referencia;
+            CopiarUbicacion(domicilioComprobanteReceptor, domicilioReceptor);
+        }
+
+        /// <summary>
+        /// Copies the address fields into destino, which keeps its own concrete type.
+        /// </summary>
+        private static T CopiarUbicacion<T>(UbicacionFiscal origen, T destino) where T : UbicacionFiscal
+        {
+            destino.Calle = origen.Calle;
+            destino.CodigoPostal = origen.CodigoPostal;
+            destino.Colonia = origen.Colonia;
+            destino.Estado = origen.Estado;
+            destino.Localidad = origen.Localidad;
+            destino.Municipio = origen.Municipio;
+            destino.NoExterior = origen.NoExterior;
+            destino.NoInterior = origen.NoInterior;
+            destino.Pais = origen.Pais;
+            destino.Referencia = origen.Referencia;
+            return destino;
         }
 
         /// <summary>
@@ -461,6 +539,15 @@ namespace AdaptadorCFD
                         ieduConcepto.AutRVOE = ((ComplementoConcepto)conceptosOrigen[i].items[j]).Any[0].GetAttribute("autRVOE");
                         ieduConcepto.RfcPago = ((ComplementoConcepto)conceptosOrigen[i].items[j]).Any[0].GetAttribute("rfcPago");
                         concepto[i].items[j] = ieduConcepto;
+                    }
+                    // Going the other way, the school complement becomes an iedu:instEducativas
+                    // element inside a ComplementoConcepto.
+                    ComplementoConceptoIedu iedu = conceptosOrigen[i].items[j] as ComplementoConceptoIedu;
+                    if (iedu != null && concepto[i] is ConceptoSAT)
+                    {
+                        concepto[i].items[j] = new ComplementoConcepto { Any = new[] { CrearElemento(new XmlDocument(), "iedu", "instEducativas", "http://www.sat.gob.mx/iedu",
+                            "version", iedu.Version ?? "1.0", "nombreAlumno", iedu.NombreAlumno, "CURP", iedu.Curp, "nivelEducativo", iedu.NivelEducativo,
+                            "autRVOE", iedu.AutRVOE, "rfcPago", iedu.RfcPago) } };
                     }
                 }
             }

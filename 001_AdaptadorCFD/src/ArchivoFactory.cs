@@ -47,27 +47,11 @@ namespace AdaptadorCFD
         }
 
         /// <summary>
-        /// Both readers probe the same TextReader, so whatever the XML check consumes is no longer
-        /// available to the text check.
+        /// The reader is read once, so each type check gets the whole text.
         /// </summary>
         public static IArchivo ObtenerArchivo(TextReader datos)
         {
-            IArchivo archivo = new ArchivoXML();
-
-            if (archivo.EsTipoArchivo(datos))
-            {
-                archivo.DeserializarComprobante(datos);
-                return archivo;
-            }
-
-            archivo = new ArchivoTXT();
-            if (archivo.EsTipoArchivo(datos))
-            {
-                archivo.DeserializarComprobante(datos);
-                return archivo;
-            }
-
-            throw new ArgumentException("Este archivo no contiene un comprobante o no esta correctamente formado");
+            return ObtenerArchivo(datos.ReadToEnd());
         }
     }
 }

@@ -34,7 +34,7 @@ namespace AdaptadorCFD
             string cadenaLeida = datos.ReadToEnd();
             try
             {
-                return System.Text.RegularExpressions.Regex.IsMatch(expresionTop.ToString(), cadenaLeida.ToUpperInvariant(), RegexOptions.IgnoreCase | RegexOptions.Multiline);
+                return System.Text.RegularExpressions.Regex.IsMatch(cadenaLeida.ToUpperInvariant(), expresionTop.ToString(), RegexOptions.IgnoreCase | RegexOptions.Multiline);
             }
             catch (Exception)
             {

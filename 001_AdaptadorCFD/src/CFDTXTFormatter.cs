@@ -54,6 +54,9 @@ namespace AdaptadorCFD
             this.ParsearCadena(datosLeidos, ref lineas);
 
             this.ValidarDatos(lineas);
+            // Optional trailing fields of the invoice section may be left out: they are read as empty.
+            while (lineas[2].Split('|').Length < (int)EnumComprobanteTXT.FechaAutorizacion + 2)
+                lineas[2] += "|";
 
             // Sections are read by fixed position: 0 issuer, 1 receiver, 2 invoice, 3 branch or
             // first line item. The invoice goes first because the issuer mapping reads its
@@ -350,7 +353,7 @@ namespace AdaptadorCFD
             try
             {
                 // An unparseable date is ignored here and leaves Fecha at its default.
-                comprobante.Fecha = DateTime.Parse(datos[3], Thread.CurrentThread.CurrentCulture);
+                comprobante.Fecha = DateTime.Parse(datos[3], CultureInfo.GetCultureInfo("es-MX"));
             }
             catch (Exception)
             {                
@@ -358,8 +361,6 @@ namespace AdaptadorCFD
             }
             comprobante.FormaDePago = datos[4];
             comprobante.MetodoDePago = string.IsNullOrEmpty(datos[7]) ? null : datos[7];
-            // Position 21 exists only on lines padded to 22 fields or longer; a shorter line
-            // throws here.
             comprobante.NumeroCuentaPago = string.IsNullOrEmpty(datos[21]) ? null : datos[21];
             // A bare "$" currency is stored as "PESOS".
             comprobante.Moneda = string.IsNullOrEmpty(datos[9]) ? null : datos[9] == "$" ? "PESOS" : datos[9];

@@ -121,17 +121,11 @@ namespace AdaptadorCFD
         }
 
         if (tipo == typeof(ComprobanteDotnetXML) && versionResult != null) {
-          // For versions "2.0" and "3.0" the root is remapped to "Comprobante" in the 3-1
-          // namespace, so such documents deserialize into ComprobanteDotnetXML; other versions use
-          // the type's own mapping.
+          // For versions "2.0" and "3.0" the comprobante is remapped to the 3-1 namespace, so
+          // such documents deserialize into ComprobanteDotnetXML; other versions use the type's
+          // own mapping.
           if (versionResult == "2.0" || versionResult == "3.0") {
-            XmlAttributeOverrides xmlAttrOverrides = new XmlAttributeOverrides();
-            xmlAttrOverrides.Add(typeof(ComprobanteDotnetXML), new XmlAttributes() {
-              XmlRoot = new XmlRootAttribute("Comprobante") { Namespace = "http://www.facturadorelectronico.com/xsd/3-1" },
-              XmlType = new XmlTypeAttribute() { AnonymousType = true, Namespace = "http://www.facturadorelectronico.com/xsd/3-1" }
-            });
-
-            ser = new XmlSerializer(typeof(ComprobanteDotnetXML), xmlAttrOverrides);
+            ser = new XmlSerializer(typeof(ComprobanteDotnetXML), ComprobanteDotnetXML.SobrescriturasVersion31());
           }
         }
 

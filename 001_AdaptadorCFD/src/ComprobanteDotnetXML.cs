@@ -390,11 +390,9 @@ namespace AdaptadorCFD
         public string Serialize()
         {
             string xmlResult;
-            var ns =
-                new XmlSerializer(typeof (ComprobanteDotnetXML),
-                                  (this.Version == "3.2" || this.Version == "2.2")
-                                      ? "http://www.facturadorelectronico.com/xsd/3-2"
-                                      : "http://www.facturadorelectronico.com/xsd/3-1");
+            var ns = (this.Version == "3.2" || this.Version == "2.2")
+                         ? new XmlSerializer(typeof (ComprobanteDotnetXML))
+                         : new XmlSerializer(typeof (ComprobanteDotnetXML), SobrescriturasVersion31());
             var mem_stream = new MemoryStream();
             // UTF8Encoding(false) writes no byte-order mark, so the string decoded below does not
             // begin with a U+FEFF character in front of the XML declaration.
@@ -412,6 +410,28 @@ namespace AdaptadorCFD
             xmlResult = System.Text.Encoding.UTF8.GetString(mem_stream.ToArray());
 
             return xmlResult;
+        }
+
+        /// <summary>
+        /// Maps the root and every element of the comprobante to the 3-1 namespace, the layout
+        /// of versions 2.0 and 3.0.
+        /// </summary>
+        internal static XmlAttributeOverrides SobrescriturasVersion31()
+        {
+            const string ns31 = "http://www.facturadorelectronico.com/xsd/3-1";
+            var sobrescrituras = new XmlAttributeOverrides();
+            sobrescrituras.Add(typeof(ComprobanteDotnetXML), new XmlAttributes()
+            {
+                XmlRoot = new XmlRootAttribute("Comprobante") { Namespace = ns31 },
+                XmlType = new XmlTypeAttribute() { AnonymousType = true, Namespace = ns31 }
+            });
+            foreach (var miembro in new[] { "Receptor", "Impuestos", "Addenda", "CamposAdicionalesComprobante", "Donatarias" })
+            {
+                sobrescrituras.Add(typeof(ComprobanteDotnetXML), miembro, new XmlAttributes { XmlElements = { new XmlElementAttribute { Namespace = ns31 } } });
+            }
+            sobrescrituras.Add(typeof(ComprobanteDotnetXML), "InstEducativas", new XmlAttributes { XmlElements = { new XmlElementAttribute("instEducativas") { Namespace = ns31 } } });
+            sobrescrituras.Add(typeof(ComprobanteDotnetXML), "Conceptos", new XmlAttributes { XmlArrayItems = { new XmlArrayItemAttribute("Concepto") { Namespace = ns31, IsNullable = false } } });
+            return sobrescrituras;
         }
 
         public override void ProbarXml()

@@ -820,7 +820,7 @@ namespace DorvaTec.Tools
                     p = "^((\\+\\d{1,3}(-| )?\\(?\\d\\)?(-| )?\\d{1,3})|(\\(?\\d{2,3}\\)?))(-| )?(\\d{3,4})(-| )?(\\d{4})(( x| ext)\\d{1,5}){0,1}$";
                     break;
                 case ValidTypeEnum.Money:
-                    p = "^\\-?$?[0-9,]*[0-9]+(\\.[0-9]+)?$";
+                    p = "^\\-?\\$?[0-9,]*[0-9]+(\\.[0-9]+)?$";
                     break;
                 case ValidTypeEnum.Date:
                     // Checks shape only, not real ranges: "5/7/2014" passes, and so does
@@ -846,7 +846,7 @@ namespace DorvaTec.Tools
                     p = "^([0-3]?[0-9]{0,1})/([0-1]?[0-9])/([1-2][0-9]{3}) ([0-2]?[0-9]):([0-5]?[0-9]):?([0-5]?[0-9]?) ?([aA]\\.[mM]\\.|[pP]\\.[mM]\\.)?$";
                     break;
                 case ValidTypeEnum.Rfc:
-                    p = "^[A-Z]{4}[0-9]{6}[A-Z]{2}[0-9]{2}*$";
+                    p = "^[A-Z]{4}[0-9]{6}[A-Z]{2}[0-9]*$";
                     break;
 // ReSharper disable TemplateIsNotCompileTimeConstantProblem
                 case ValidTypeEnum.Vocal:
@@ -1180,6 +1180,14 @@ namespace DorvaTec.Tools
         /// <summary>
         /// El formato de una fecha con dd/MM/yyyy HH:mm:ss
         /// </summary>
-        ddMMyyyyHHmmssSlash 
+        ddMMyyyyHHmmssSlash,
+        /// <summary>
+        /// La fecha con el dia y el mes en palabras: jueves, 10 de mayo de 2012
+        /// </summary>
+        FechaCompleta,
+        /// <summary>
+        /// El formato de una fecha con yyyy-MM-ddTHH:mm:ss, sin zona horaria
+        /// </summary>
+        HHMMDDTimeSignNoHour
     };//FormatoFecha 
 }

@@ -1,0 +1,87 @@
+using System;
+using System.IO;
+using System.Net.Mail;
+using System.Text;
+using DorvaTec.Tools;
+using Tests.Comun;
+using Xunit;
+
+namespace DorvaTecTools.Tests
+{
+    public class HerramientasTests
+    {
+        [Fact]
+        public void NumerosYMontosEnPalabras()
+        {
+            var num = new Num2Text();
+
+            Assert.Equal("UN MIL DOSCIENTOS TREINTA Y CUATRO Pesos 56/100 ", num.MonedaAPalabras("1234.56", "Pesos"));
+            Assert.Equal("UN MILLON DE Pesos 00/100 ", num.MonedaAPalabras("1000000", "Pesos"));
+            Assert.Equal("NO Pesos 50/100 ", num.MonedaAPalabras("0.50", "Pesos"));
+            Assert.Equal("ONE HUNDRED TWENTY 05/100 EE.UU.", num.CurrencyToWords("120.05"));
+            Assert.Equal("VEINTIUN", num.EnteroAPalabras("21"));
+        }
+
+        private static MailMessage Mensaje(string asunto)
+        {
+            var mensaje = new MailMessage("emisor@example.com", "cliente@example.com", asunto, "Adjunto su factura");
+            mensaje.Attachments.Add(new Attachment(new MemoryStream(Encoding.UTF8.GetBytes("<Comprobante/>")), "factura.xml"));
+            return mensaje;
+        }
+
+        [Fact]
+        public void CorreoConAdjuntoLlegaAlServidor()
+        {
+            using (var smtp = new ServidorSmtp())
+            {
+                new Mailer("127.0.0.1", (ushort)smtp.Puerto, "usuario", "clave", false).Send(Mensaje("Factura A-1"));
+
+                string recibido = Assert.Single(smtp.Mensajes());
+                Assert.Contains("Subject: Factura A-1", recibido);
+                Assert.Contains("factura.xml", recibido);
+                Assert.Contains(Convert.ToBase64String(Encoding.UTF8.GetBytes("<Comprobante/>")), recibido);
+            }
+        }
+
+        [Fact]
+        public void CorreoConLaConfiguracionDeLaAplicacion()
+        {
+            // App.config names 127.0.0.1:2526 as SmtpServer and SmtpPort.
+            using (var smtp = new ServidorSmtp(2526))
+            {
+                new Mailer().Send(Mensaje("Factura A-2"));
+
+                Assert.Contains("Subject: Factura A-2", Assert.Single(smtp.Mensajes()));
+            }
+            Assert.Null(new Config().Get("NoExiste"));
+        }
+
+        [Fact]
+        public void DescargaUnArchivoEnUnaCarpeta()
+        {
+            string carpeta = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(carpeta);
+            using (var http = new ServidorHttp())
+            {
+                http.Archivos["/docs/factura.xml"] = Encoding.UTF8.GetBytes("<Comprobante total=\"116.00\"/>");
+
+                Http.Download(http.Direccion + "docs/factura.xml", carpeta, out Exception error);
+                Http.Download(http.Direccion + "docs/falta.xml", carpeta, out Exception noEncontrado);
+
+                Assert.Null(error);
+                Assert.Equal("<Comprobante total=\"116.00\"/>", File.ReadAllText(Path.Combine(carpeta, "factura.xml")));
+                Assert.NotNull(noEncontrado);
+                Assert.False(File.Exists(Path.Combine(carpeta, "falta.xml")));
+            }
+        }
+
+        [Fact]
+        public void TextosDeLosRecursosDeUnEnsamblado()
+        {
+            var textos = new Localization("DorvaTecTools.Tests.Textos", typeof(HerramientasTests).Assembly);
+
+            Assert.Equal("Buenos días", textos.Get("Saludo"));
+            Assert.Null(textos.Get("NoExiste"));
+        }
+    }
+}

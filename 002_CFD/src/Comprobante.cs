@@ -115,6 +115,12 @@ namespace CFD
             _expedidoEn = new ExpedidoEn();
             _emisor.ObtenerDatosEmisorXML(xmlDoc.DocumentElement.OuterXml);
             _receptor.ObtenerDatosReceptorXML(xmlDoc.DocumentElement.OuterXml);
+            // The comprobante's own attributes, then the stamp and the other complements.
+            CargarDatosComprobanteXML(xmlDoc.SelectNodes("/*"));
+            foreach (XmlNode complemento in xmlDoc.DocumentElement.GetElementsByTagName("cfdi:Complemento"))
+            {
+                CargarComplemento(complemento.ChildNodes);
+            }
         }
         /// <summary>
         /// Loads the stamp, the donation data and the local-tax complement from the complement
@@ -293,41 +299,55 @@ namespace CFD
             switch (strTag)
             {
                 case "version":
+                case "Version":
                     _version = strValue;
                     break;
                 case "serie":
+                case "Serie":
                     _serie = strValue;
                     break;
                 case "folio":
+                case "Folio":
                     _folio = Convert.ToInt32(strValue);
                     break;
                 case "fecha":
+                case "Fecha":
                     // The ISO "T" separator is replaced with a space so that Convert.ToDateTime
                     // parses the value under the current culture.
                     _fecha = Convert.ToDateTime(strValue.Replace('T', ' '));
                     break;
                 case "metodoDePago":
+                case "MetodoPago":
                     _metodoPago = strValue;
                     break;
                 case "NumCtaPago":
                     NumeroCuentaPago = strValue;
                     break;
                 case "formaDePago":
+                case "FormaPago":
                     _formaPago = strValue;
                     break;
                 case "subTotal":
+                case "SubTotal":
                     _subtotal = strValue;
                     break;
                 case "total":
+                case "Total":
                     _total = strValue;
                     break;
                 case "tipoDeComprobante":
                     _tipoComprobante = (TipoCFD)Enum.Parse(typeof(TipoCFD), strValue, true);
                     break;
+                case "TipoDeComprobante":
+                    // 3.3 gives the type as its initial: I, E or T (P and N have no TipoCFD).
+                    _tipoComprobante = Enum.GetValues(typeof(TipoCFD)).Cast<TipoCFD>().FirstOrDefault(t => t.ToString().StartsWith(strValue, StringComparison.OrdinalIgnoreCase));
+                    break;
                 case "condicionesDePago":
+                case "CondicionesDePago":
                     _condicionesPago = strValue;
                     break;
                 case "descuento":
+                case "Descuento":
                     _descuento = strValue;
                     break;
                 case "motivoDescuento":
@@ -358,12 +378,15 @@ namespace CFD
                     _noComprobante = strValue;
                     break;
                 case "sello":
+                case "Sello":
                     _selloDigital = strValue;
                     break;
                 case "noCertificado":
+                case "NoCertificado":
                     _noCertificado = strValue;
                     break;
                 case "certificado":
+                case "Certificado":
                     _certificado = strValue;
                     break;
                 case "condicionesPago":

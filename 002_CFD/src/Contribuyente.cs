@@ -30,6 +30,21 @@ namespace CFD
         public abstract void Agregar();
         public abstract void Eliminar();
 
+        /// <summary>
+        /// Deletes the row whose key column llave holds this party's id from tabla.
+        /// </summary>
+        protected void EliminarRenglon(DorvaTec.Tools.Database db, string tabla, string llave)
+        {
+            System.Data.SqlClient.SqlCommand comando = new System.Data.SqlClient.SqlCommand("SELECT * FROM " + tabla + " WHERE " + llave + " = @id");
+            comando.Parameters.AddWithValue("@id", _id);
+            System.Data.DataTable renglones = db.GetTable(comando);
+            foreach (System.Data.DataRow renglon in renglones.Rows)
+            {
+                renglon.Delete();
+            }
+            db.UpdateTable(renglones);
+        }
+
         public Contribuyente()
         {
         }
@@ -150,9 +165,8 @@ namespace CFD
         }
 
         /// <summary>
-        /// Maps one XML attribute onto a field. Matching is case-sensitive, so "Rfc" and "Nombre"
-        /// must be capitalised and the address attributes must be lower case. Unknown names are
-        /// ignored.
+        /// Maps one XML attribute onto a field: "Rfc" and "Nombre" (3.3) or "rfc" and "nombre" (3.2),
+        /// and the address attributes in lower case. Unknown names are ignored.
         /// </summary>
         protected void AsignarDatosXML(string strTag, string strValue)
         {
@@ -163,9 +177,11 @@ namespace CFD
             switch (strTag)
             {
                 case "Rfc":
+                case "rfc":
                     _rfc = strValue;
                     break;
                 case "Nombre":
+                case "nombre":
                     _nombre = strValue;
                     break;
                 case "calle":

@@ -534,6 +534,46 @@ namespace CFD
         }
 
         /// <summary>
+        /// Inserts this issuer with the columns that ObtenerDatosEmisor reads, then keeps its new
+        /// identifier.
+        /// </summary>
+        public override void Agregar()
+        {
+            if (db == null) db = new DorvaTec.Tools.Database();
+            System.Collections.Specialized.NameValueCollection nv = new System.Collections.Specialized.NameValueCollection();
+            nv.Add("RFC", _rfc);
+            nv.Add("Nombre", _nombre);
+            nv.Add("Calle", _calle);
+            nv.Add("NoExterior", _noExterior);
+            nv.Add("NoInterior", _noInterior);
+            nv.Add("Colonia", _colonia);
+            nv.Add("Referencia", _referencia);
+            nv.Add("Localidad", _localidad);
+            nv.Add("Municipio", _municipio);
+            nv.Add("Estado", _estado);
+            nv.Add("Pais", _pais);
+            nv.Add("CodigoPostal", _codigoPostal);
+            nv.Add("Email", _email);
+            nv.Add("Telefono", _telefono);
+            nv.Add("Logo", _logo);
+            nv.Add("Certificado", _certificado);
+            nv.Add("LlavePrivada", _llavePrivada);
+            nv.Add("PswdLlave", _passwordLlavePrivada);
+            nv.Add("NumCertificado", _noCertificado);
+            nv.Add("TiempoSesion", _tiempoSesion.ToString());
+            db.QuickUpdate("Emisor", nv);
+            _id = db.LastIdentity;
+            _existeEmisor = true;
+        }
+
+        public override void Eliminar()
+        {
+            if (db == null) db = new DorvaTec.Tools.Database();
+            EliminarRenglon(db, "Emisor", "pkEmisorId");
+            _existeEmisor = false;
+        }
+
+        /// <summary>
         /// Carga los datos de la información del Emisor del documento en la
         /// clase.
         /// </summary>

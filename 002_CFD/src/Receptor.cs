@@ -231,6 +231,23 @@ namespace CFD
             _id = db.LastIdentity;
         }
 
+        /// <summary>
+        /// Adding a customer is CrearReceptor.
+        /// </summary>
+        public override void Agregar()
+        {
+            if (db == null) db = new Database();
+            CrearReceptor();
+            _existeReceptor = true;
+        }
+
+        public override void Eliminar()
+        {
+            if (db == null) db = new Database();
+            EliminarRenglon(db, "Receptor", "pkReceptorId");
+            _existeReceptor = false;
+        }
+
         public void CargarDatosReceptor(DataTable dbTabla)
         {
             if (dbTabla.Rows.Count > 0)

@@ -65,9 +65,10 @@ namespace WinConnector.Core
         public const string NOMBRE_VISOR_EVENTOS = "CFDI WinConector ERP";
         /// <summary>
         /// A backslash or slash separator makes a subfolder when the name is used as a path, as the
-        /// default template does with the issuer first.
+        /// default template does with the issuer first. The separator group captures before every
+        /// variable but the first, empty when two variables touch, so captures line up.
         /// </summary>
-        public const string EXPRESION_FORMATO = "^(?<variable>\\[\\@[A-Za-zÑñ]+\\])((?<separador>[-\\\\/_\\s])?(?<variable>\\[\\@[A-Za-zÑñ]+\\]))*$";
+        public const string EXPRESION_FORMATO = "^(?<variable>\\[\\@[A-Za-zÑñ]+\\])((?<separador>[-\\\\/_\\s]?)(?<variable>\\[\\@[A-Za-zÑñ]+\\]))*$";
 
         public const string EJEMPLO_SERIE = "A";
         public const string EJEMPLO_FOLIO = "1";
@@ -342,10 +343,8 @@ namespace WinConnector.Core
             {
                 if (i > 0)
                 {
-                    // Separator i-1 sits between variable i-1 and i, but the separator group is
-                    // optional, so when some variables have no separator the captures no longer
-                    // line up with the gaps and the index can run past the captures or pick the
-                    // wrong one.
+                    // Separator i-1 sits between variable i-1 and i; it is empty when the two
+                    // variables touch.
                     elementos.Add(Regex.Matches(this.FormatoNombreArchivosProcesados, EXPRESION_FORMATO)[0].Groups["separador"].Captures[i - 1].Value);
                 }
                 elementos.Add(Regex.Matches(this.FormatoNombreArchivosProcesados, EXPRESION_FORMATO)[0].Groups["variable"].Captures[i].Value);

@@ -2,6 +2,12 @@
 Partial Class ServicioWindowsERP
     Inherits System.ServiceProcess.ServiceBase
 
+    Public Sub New()
+        MyBase.New()
+        ' El Diseñador de componentes requiere esta llamada.
+        InitializeComponent()
+    End Sub
+
     'UserService reemplaza a Dispose para limpiar la lista de componentes.
     <System.Diagnostics.DebuggerNonUserCode()> _
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)

@@ -178,9 +178,22 @@ Public Class ServicioWindowsERP
             error_.Severidad = EventLogEntryType.Warning
             GenerarBitacora(error_)
         End If
-        If Not Directory.Exists(_configuracion.CarpetaXML) Then
+        If Not Directory.Exists(_configuracion.CarpetaCBB) Then
             Directory.CreateDirectory(_configuracion.CarpetaCBB)
             error_ = New ConectorException("La carpeta de archivos para procesar no existía", "714")
+            error_.Severidad = EventLogEntryType.Warning
+            GenerarBitacora(error_)
+        End If
+        ' The PDF folder is optional: without it no PDF monitor is made.
+        If Not String.IsNullOrEmpty(_configuracion.CarpetaParaGenerarPDF) AndAlso Not Directory.Exists(_configuracion.CarpetaParaGenerarPDF) Then
+            Directory.CreateDirectory(_configuracion.CarpetaParaGenerarPDF)
+            error_ = New ConectorException("La carpeta de archivos para generar PDF no existía", "723")
+            error_.Severidad = EventLogEntryType.Warning
+            GenerarBitacora(error_)
+        End If
+        If Not Directory.Exists(_configuracion.CarpetaParaConsultar) Then
+            Directory.CreateDirectory(_configuracion.CarpetaParaConsultar)
+            error_ = New ConectorException("La carpeta de archivos para consultar no existía", "724")
             error_.Severidad = EventLogEntryType.Warning
             GenerarBitacora(error_)
         End If
@@ -418,7 +431,7 @@ Public Class ServicioWindowsERP
             File.WriteAllText(Path.Combine(_configuracion.CarpetaPendientes, Path.GetFileName(archivo.NombreArchivo)),
                                 archivo.Contenido)
             IniciarProcesoReenvio()
-        Catch wex As WebException
+        Catch wex As Exception When TypeOf wex Is WebException OrElse TypeOf wex Is ServiceModel.EndpointNotFoundException
             Dim mensajeTimeout As String
 
             mensajeTimeout = "No se pudo conectar al servicio: " & _configuracion.DireccionServicio & Environment.NewLine
@@ -796,7 +809,6 @@ Public Class ServicioWindowsERP
             serv.Url = _configuracion.DireccionServicio
             Dim resp = serv.ConsultarEstatus(archivo_, _configuracion.Usuario, _configuracion.Contrasenia)
             Trace.WriteLine(DateTime.Now.ToString("dd-MM-yyyy HH:mm:ss") & "El comprobante " & Path.GetFileName(_controladorConsulta.Archivo) & " ha sido consultado correctamente.")
-            File.Delete(_controladorConsulta.Archivo)
 
             If estatusCancelacion.ContainsKey(resp.codigo) Then
                 MoverArchivos(_controladorConsulta.Archivo, Path.Combine(_configuracion.CarpetaCancelados, Path.GetFileName(_controladorConsulta.Archivo)))
@@ -969,7 +981,7 @@ Public Class ServicioWindowsERP
         Try
             'Verifico tamaño
             Dim request As New System.Net.WebClient
-            request.OpenRead(url)
+            request.OpenRead(url).Close()
             If (Convert.ToInt64(request.ResponseHeaders("Content-Length")) >= 10240) Then
                 request.DownloadFile(url, name)
             End If

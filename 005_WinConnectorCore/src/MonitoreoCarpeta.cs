@@ -92,7 +92,8 @@ namespace WinConnector.Core
         /// </summary>
         private bool EsperarLiberacion(string ruta)
         {
-            DateTime limite = DateTime.Now.AddSeconds(TiempoMaximoEsperaSegundos);
+            // The wait always leaves room for two readings, even when it is set to 0.
+            DateTime limite = DateTime.Now.AddSeconds(TiempoMaximoEsperaSegundos).AddMilliseconds(2 * PAUSA_MILISEGUNDOS);
             string anterior = null;
             do
             {

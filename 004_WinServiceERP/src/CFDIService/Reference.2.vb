@@ -731,5 +731,61 @@ Namespace CFDIService1
         <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IService1/GetDataUsingDataContract", ReplyAction:="http://tempuri.org/IService1/GetDataUsingDataContractResponse")>  _
         Function GetDataUsingDataContract(ByVal composite As CompositeType) As CompositeType
     End Interface
-    
+
+    ''' <summary>
+    ''' The service's reply, with the wire names and namespace of CFDIService.Respuesta.
+    ''' </summary>
+    <System.Runtime.Serialization.DataContractAttribute(Name:="Respuesta", [Namespace]:="http://schemas.datacontract.org/2004/07/FacturadorElectronicoNegocio")>
+    Public Class Respuesta
+        <System.Runtime.Serialization.DataMemberAttribute()>
+        Public Property addenda As AddendaFE
+        <System.Runtime.Serialization.DataMemberAttribute()>
+        Public Property codigo As String
+        <System.Runtime.Serialization.DataMemberAttribute()>
+        Public Property mensaje As String
+        <System.Runtime.Serialization.DataMemberAttribute()>
+        Public Property modulo As String
+        <System.Runtime.Serialization.DataMemberAttribute()>
+        Public Property xml As String
+    End Class
+
+    ''' <summary>
+    ''' The reply's addenda, with the wire names and namespace of CFDIService.AddendaFE; the
+    ''' elements this client does not read are skipped.
+    ''' </summary>
+    <System.Runtime.Serialization.DataContractAttribute(Name:="AddendaFE", [Namespace]:="http://schemas.datacontract.org/2004/07/")>
+    Public Class AddendaFE
+        <System.Runtime.Serialization.DataMemberAttribute()>
+        Public Property correosField As String
+        <System.Runtime.Serialization.DataMemberAttribute()>
+        Public Property idArchivo As String
+        <System.Runtime.Serialization.DataMemberAttribute()>
+        Public Property noComprobanteField As String
+        <System.Runtime.Serialization.DataMemberAttribute()>
+        Public Property urlCBBField As String
+        <System.Runtime.Serialization.DataMemberAttribute()>
+        Public Property urlPDFField As String
+        <System.Runtime.Serialization.DataMemberAttribute()>
+        Public Property versionField As String
+    End Class
+
+    <System.Runtime.Serialization.DataContractAttribute(Name:="CompositeType", [Namespace]:="http://schemas.datacontract.org/2004/07/WCFService")>
+    Public Class CompositeType
+    End Class
+
+    ''' <summary>
+    ''' WCF client of IService1 over the binding and address the caller gives.
+    ''' </summary>
+    Public Class Service1Client
+        Inherits System.ServiceModel.ClientBase(Of IService1)
+
+        Public Sub New(ByVal binding As System.ServiceModel.Channels.Binding, ByVal remoteAddress As System.ServiceModel.EndpointAddress)
+            MyBase.New(binding, remoteAddress)
+        End Sub
+
+        Public Function GenerarComprobante(ByVal contenido As String, ByVal usuario As String, ByVal contrasenia As String) As Respuesta
+            Return MyBase.Channel.GenerarComprobante(contenido, usuario, contrasenia)
+        End Function
+    End Class
+
 End Namespace

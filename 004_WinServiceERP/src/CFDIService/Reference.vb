@@ -40,6 +40,11 @@ Namespace CFDIService
         ''' </summary>
         Private useDefaultCredentialsSetExplicitly As Boolean
         
+        ''' <summary>
+        ''' The client's own header, filled by SOAPHeaderHelper.AddHeaders.
+        ''' </summary>
+        Public WincHeaders As WincHeaders
+        
         '''<remarks/>
         Public Sub New()
             MyBase.New

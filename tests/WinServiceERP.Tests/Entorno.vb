@@ -21,6 +21,8 @@ Friend Module Entorno
             File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "registro", "LocalMachine", "software", "cfdi 2.0", "values.xml")) _
                 .Replace("127.0.0.1:8095", "127.0.0.1:" & puerto).Replace(">2525<", ">" & Smtp.Puerto & "<"))
         Environment.SetEnvironmentVariable("MONO_REGISTRY_PATH", registro)
+        ' Like a fresh install, no download queue saved by an earlier run.
+        File.Delete(WinConnector.Core.Descarga.obtenerNombreFichero())
     End Sub
 
     Public Function CarpetaNueva() As String

@@ -23,14 +23,15 @@ Public Class InicioTests
 
     <Fact>
     Public Sub ConfiguracionInvalidaSeRegistraYElServicioSeDetiene()
+        Dim carpeta = CarpetaNueva()
         Dim bitacora As New StringWriter()
         Dim escucha As New TextWriterTraceListener(bitacora)
         Dim clave = Registry.LocalMachine.OpenSubKey(Configuracion.CLAVE_REGISTRO, True)
-        Dim direccion = Entorno.Facturacion.Direccion
+        Dim direccion = clave.GetValue(Configuracion.REGISTRO_DIRECCION_SERVICIO)
         clave.SetValue(Configuracion.REGISTRO_DIRECCION_SERVICIO, "sin direccion")
         Trace.Listeners.Add(escucha)
         Try
-            IniciarServicio(CarpetaNueva())
+            IniciarServicio(carpeta)
         Finally
             Trace.Listeners.Remove(escucha)
             clave.SetValue(Configuracion.REGISTRO_DIRECCION_SERVICIO, direccion)
@@ -59,6 +60,7 @@ Public Class InicioTests
             IniciarServicio(CarpetaNueva())
             Assert.True(Esperar(Function() File.Exists(pdf), 30))
             Assert.Equal("%PDF-1.4 A-1", File.ReadAllText(pdf))
+            File.Delete(Descarga.obtenerNombreFichero())
         End Using
     End Sub
 End Class

@@ -11,6 +11,9 @@ Friend Module Entorno
     Public ReadOnly Facturacion As ServicioFacturacion.Servicio
 
     Sub New()
+        ' The SMTP server is a process of its own: it ends with the tests.
+        AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() Smtp.Dispose()
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() Smtp.Dispose()
         Dim puerto = ServidorSmtp.PuertoLibre()
         Facturacion = New ServicioFacturacion.Servicio(puerto, "demo", "secreto")
         Facturacion.Iniciar()
@@ -39,6 +42,20 @@ Friend Module Entorno
         Dim servicio As New ServicioWindowsERP()
         servicio.Execute()
         Return servicio
+    End Function
+
+    ''' <summary>
+    ''' True once the file exists and the service has closed it (it runs in this process, which
+    ''' keeps the sharing modes).
+    ''' </summary>
+    Public Function Listo(ruta As String) As Boolean
+        Try
+            Using New FileStream(ruta, FileMode.Open, FileAccess.Read, FileShare.None)
+            End Using
+            Return True
+        Catch ex As IOException
+            Return False
+        End Try
     End Function
 
     Public Function Esperar(condicion As Func(Of Boolean), segundos As Integer) As Boolean

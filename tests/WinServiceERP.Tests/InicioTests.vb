@@ -3,9 +3,11 @@ Imports Tests.Comun
 Imports WinConnector.Core
 
 ''' <summary>
-''' Start and stop, each with its own service and working folders.
+''' Start and stop, each with its own service and working folders. They share the collection of
+''' the running service, whose fixture thus starts first: under the test host, the first web
+''' service client of the process hides the appSettings from services started after it.
 ''' </summary>
-<Collection("Inicio")>
+<Collection("Servicio")>
 Public Class InicioTests
     Private Shared ReadOnly Carpetas As String() = {"Para procesar", "Erroneos", "Pendientes", "Para Cancelar", "Cancelados",
                                                     "Para Generar PDF", "Para Consultar", "XML", "PDF", "CBB"}
@@ -18,7 +20,7 @@ Public Class InicioTests
 
         Assert.All(Carpetas, Sub(c) Assert.True(Directory.Exists(Path.Combine(carpeta, c)), c))
         File.WriteAllText(Path.Combine(carpeta, "Para Consultar", "nota.txt"), "hola")
-        Assert.True(Esperar(Function() File.Exists(Path.Combine(carpeta, "Erroneos", "nota_ERROR.txt")), 30))
+        Assert.True(Esperar(Function() Listo(Path.Combine(carpeta, "Erroneos", "nota_ERROR.txt")), 30))
     End Sub
 
     <Fact>
@@ -58,7 +60,7 @@ Public Class InicioTests
             ' A new process would start with downloads allowed again.
             Descarga.Detener(False)
             IniciarServicio(CarpetaNueva())
-            Assert.True(Esperar(Function() File.Exists(pdf), 30))
+            Assert.True(Esperar(Function() Listo(pdf), 30))
             Assert.Equal("%PDF-1.4 A-1", File.ReadAllText(pdf))
             File.Delete(Descarga.obtenerNombreFichero())
         End Using

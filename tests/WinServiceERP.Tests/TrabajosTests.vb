@@ -22,7 +22,7 @@ Public Class ServicioEnMarcha
     Public Function Timbrar(serie As String, total As Decimal) As String
         Soltar("Para procesar", serie & ".txt", Factura(serie, total, False))
         Dim xml = Ruta("XML", "AAA010101AAA", "AAA010101AAA-" & serie & "--2012-5-10-10-30-0.xml")
-        Assert.True(Esperar(Function() File.Exists(xml), 30), "No se timbró " & serie)
+        Assert.True(Esperar(Function() Listo(xml), 30), "No se timbró " & serie)
         Return xml
     End Function
 End Class
@@ -48,10 +48,13 @@ Public Class TrabajosTests
         Assert.Contains("<tfd:TimbreFiscalDigital version=""1.0"" UUID=", File.ReadAllText(xml))
         Assert.False(File.Exists(s.Ruta("Para procesar", "T.txt")))
         Dim uuid = Regex.Match(File.ReadAllText(xml), "UUID=""([^""]+)""").Groups(1).Value
-        Assert.Contains("/pdf/" & uuid, File.ReadAllText(s.Ruta("XML", "AAA010101AAA", nombre & "_addenda.html")))
-        Assert.True(New FileInfo(s.Ruta("CBB", "AAA010101AAA", nombre & ".png")).Length >= 10240)
+        Dim addenda = s.Ruta("XML", "AAA010101AAA", nombre & "_addenda.html")
+        Dim cbb = s.Ruta("CBB", "AAA010101AAA", nombre & ".png")
+        Assert.True(Esperar(Function() Listo(addenda) AndAlso Listo(cbb), 30))
+        Assert.Contains("/pdf/" & uuid, File.ReadAllText(addenda))
+        Assert.True(New FileInfo(cbb).Length >= 10240)
         Dim pdf = s.Ruta("PDF", "AAA010101AAA", nombre & ".pdf")
-        Assert.True(Esperar(Function() File.Exists(pdf), 30))
+        Assert.True(Esperar(Function() Listo(pdf), 30))
         Assert.Contains("UUID: " & uuid, File.ReadAllText(pdf))
     End Sub
 
@@ -63,7 +66,7 @@ Public Class TrabajosTests
         s.Soltar("Para procesar", "factura33.xml", cfdi)
 
         Dim xml = s.Ruta("XML", "AAA010101AAA", "AAA010101AAA-F-1021-2017-5-4-13-7-9.xml")
-        Assert.True(Esperar(Function() File.Exists(xml), 30))
+        Assert.True(Esperar(Function() Listo(xml), 30))
         Assert.Contains("<tfd:TimbreFiscalDigital Version=""1.1""", File.ReadAllText(xml))
     End Sub
 
@@ -75,7 +78,7 @@ Public Class TrabajosTests
         s.Soltar("Para procesar", "nota.doc", "hola")
 
         Dim reporte = s.Ruta("Erroneos", "mala_ERROR_301.txt")
-        Assert.True(Esperar(Function() File.Exists(reporte) AndAlso File.Exists(s.Ruta("Erroneos", "nota_error.txt")), 30))
+        Assert.True(Esperar(Function() {reporte, s.Ruta("Erroneos", "mala.txt"), s.Ruta("Erroneos", "nota_error.txt"), s.Ruta("Erroneos", "nota.doc")}.All(AddressOf Listo), 30))
         Assert.Contains("El RFC del emisor esta incorrecto", File.ReadAllText(reporte))
         Assert.Equal(mala, File.ReadAllText(s.Ruta("Erroneos", "mala.txt")))
         Assert.Contains("(*.txt|*.xml)", File.ReadAllText(s.Ruta("Erroneos", "nota_error.txt")))
@@ -105,11 +108,11 @@ Public Class TrabajosTests
         s.Soltar("Para Cancelar", "K.xml", File.ReadAllText(xml))
 
         Dim acuse = s.Ruta("Cancelados", "K_CANCELADO.xml")
-        Assert.True(Esperar(Function() File.Exists(acuse), 30))
+        Assert.True(Esperar(Function() Listo(acuse), 30))
         Assert.Contains("<EstatusUUID>201</EstatusUUID>", File.ReadAllText(acuse))
         Assert.False(File.Exists(s.Ruta("Para Cancelar", "K.xml")))
         Dim pdf = s.Ruta("Cancelados", "K_CANCELADO.pdf")
-        Assert.True(Esperar(Function() File.Exists(pdf), 30))
+        Assert.True(Esperar(Function() Listo(pdf), 30))
         Assert.Contains("Estado: CANCELADO", File.ReadAllText(pdf))
     End Sub
 
@@ -118,10 +121,10 @@ Public Class TrabajosTests
         Dim xml = s.Timbrar("P", 11600D)
 
         s.Soltar("Para Cancelar", "P.xml", File.ReadAllText(xml))
-        Assert.True(Esperar(Function() File.Exists(s.Ruta("Cancelados", "P_EnEsperaAceptacion.xml")), 30))
+        Assert.True(Esperar(Function() Listo(s.Ruta("Cancelados", "P_EnEsperaAceptacion.xml")), 30))
         s.Soltar("Para Cancelar", "P.xml", File.ReadAllText(xml))
 
-        Assert.True(Esperar(Function() File.Exists(s.Ruta("Cancelados", "P_SolicitudEnviadaNuevamente.xml")), 30))
+        Assert.True(Esperar(Function() Listo(s.Ruta("Cancelados", "P_SolicitudEnviadaNuevamente.xml")), 30))
         Assert.False(File.Exists(s.Ruta("Erroneos", "P.xml")))
     End Sub
 
@@ -133,7 +136,7 @@ Public Class TrabajosTests
         s.Soltar("Para Consultar", "ajeno.xml", "<cfdi:Comprobante xmlns:cfdi=""http://www.sat.gob.mx/cfd/3"" />")
 
         Dim estatus = s.Ruta("Cancelados", "S_ESTATUS.txt")
-        Assert.True(Esperar(Function() File.Exists(estatus) AndAlso File.Exists(s.Ruta("Erroneos", "ajeno_ERROR_404.txt")), 30))
+        Assert.True(Esperar(Function() Listo(estatus) AndAlso Listo(s.Ruta("Erroneos", "ajeno_ERROR_404.txt")), 30))
         Assert.Contains("estatus emitido", File.ReadAllText(estatus))
         Assert.True(File.Exists(s.Ruta("Cancelados", "S.xml")))
         Assert.True(File.Exists(s.Ruta("Erroneos", "ajeno.xml")))
@@ -143,12 +146,12 @@ Public Class TrabajosTests
     Public Sub PdfDeUnXmlTimbrado()
         Dim xml = s.Timbrar("G", 1160D)
         Dim pdf = Path.ChangeExtension(xml.Replace(s.Ruta("XML"), s.Ruta("PDF")), ".pdf")
-        Assert.True(Esperar(Function() File.Exists(pdf), 30))
+        Assert.True(Esperar(Function() Listo(pdf), 30))
         File.Delete(pdf)
 
         s.Soltar("Para Generar PDF", "G.xml", File.ReadAllText(xml))
 
-        Assert.True(Esperar(Function() File.Exists(pdf), 30))
+        Assert.True(Esperar(Function() Listo(pdf), 30))
         Assert.False(File.Exists(s.Ruta("Para Generar PDF", "G.xml")))
     End Sub
 
@@ -157,12 +160,12 @@ Public Class TrabajosTests
         Facturacion.Detener()
         Try
             s.Soltar("Para procesar", "R.txt", Factura("R", 1160D, False))
-            Assert.True(Esperar(Function() File.Exists(s.Ruta("Pendientes", "R.txt")), 30))
+            Assert.True(Esperar(Function() Listo(s.Ruta("Pendientes", "R.txt")), 30))
         Finally
             Facturacion.Iniciar()
         End Try
 
-        Assert.True(Esperar(Function() File.Exists(s.Ruta("XML", "AAA010101AAA", "AAA010101AAA-R--2012-5-10-10-30-0.xml")), 90))
+        Assert.True(Esperar(Function() Listo(s.Ruta("XML", "AAA010101AAA", "AAA010101AAA-R--2012-5-10-10-30-0.xml")), 90))
         Assert.False(File.Exists(s.Ruta("Pendientes", "R.txt")))
     End Sub
 End Class

@@ -117,6 +117,8 @@ namespace AdaptadorCFD
                     this.PasarDatosBase(ref nuevoComprobante);
                     ComprobanteSAT cfd = (ComprobanteSAT)nuevoComprobante;
                     this.PasarDatosComprobanteSAT(ref cfd);
+                    ((ComprobanteCFD)nuevoComprobante).Moneda = ((ComprobanteCFDI)this.Comprobante).Moneda;
+                    ((ComprobanteCFD)nuevoComprobante).TipoCambio = ((ComprobanteCFDI)this.Comprobante).TipoDeCambio;
                     ((ComprobanteCFD)nuevoComprobante).Emisor = ((ComprobanteCFDI)this.Comprobante).Emisor;
                     ((ComprobanteCFD)nuevoComprobante).Receptor = ((ComprobanteCFDI)this.Comprobante).Receptor;
                     ((ComprobanteCFD)nuevoComprobante).Conceptos = ((ComprobanteCFDI)this.Comprobante).Conceptos;
@@ -168,6 +170,8 @@ namespace AdaptadorCFD
                     this.PasarDatosBase(ref nuevoComprobante);
                     ComprobanteSAT cfdi = (ComprobanteSAT)nuevoComprobante;
                     this.PasarDatosComprobanteSAT(ref cfdi);
+                    ((ComprobanteCFDI)nuevoComprobante).Moneda = ((ComprobanteCFD)this.Comprobante).Moneda;
+                    ((ComprobanteCFDI)nuevoComprobante).TipoDeCambio = ((ComprobanteCFD)this.Comprobante).TipoCambio;
                     ((ComprobanteCFDI)nuevoComprobante).Emisor = ((ComprobanteCFD)this.Comprobante).Emisor;
                     ((ComprobanteCFDI)nuevoComprobante).Receptor = ((ComprobanteCFD)this.Comprobante).Receptor;
                     ((ComprobanteCFDI)nuevoComprobante).Conceptos = ((ComprobanteCFD)this.Comprobante).Conceptos;
@@ -213,9 +217,11 @@ namespace AdaptadorCFD
             {
                 if (this.Comprobante.GetType() == typeof(ComprobanteCFD))
                 {
-                    // CFD to DotnetXML: Moneda and TipoCambio are not carried over in this branch.
-                    // Of the Complemento only the donee complement is carried, as Donatarias.
+                    // CFD to DotnetXML: of the Complemento only the donee complement is carried,
+                    // as Donatarias.
                     this.PasarDatosBase(ref nuevoComprobante);
+                    ((ComprobanteDotnetXML)nuevoComprobante).Moneda = ((ComprobanteCFD)this.Comprobante).Moneda;
+                    ((ComprobanteDotnetXML)nuevoComprobante).TipoDeCambio = ((ComprobanteCFD)this.Comprobante).TipoCambio;
                     Emisor cfdiEmisor = ((ComprobanteDotnetXML)nuevoComprobante).Emisor;
                     this.PasarDatosEmisor(ref cfdiEmisor);
                     Receptor cfdiReceptor = ((ComprobanteDotnetXML)nuevoComprobante).Receptor;
@@ -240,8 +246,7 @@ namespace AdaptadorCFD
                 }
                 else if (this.Comprobante.GetType() == typeof(ComprobanteCFDI))
                 {
-                    // Unlike the CFD branch, this one copies Moneda and TipoDeCambio and
-                    // explicitly nulls the two DotnetXML-only fields.
+                    // This branch also explicitly nulls the two DotnetXML-only fields.
                     this.PasarDatosBase(ref nuevoComprobante);
                     ((ComprobanteDotnetXML)nuevoComprobante).Moneda = ((ComprobanteCFDI)this.Comprobante).Moneda;
                     ((ComprobanteDotnetXML)nuevoComprobante).TipoDeCambio = ((ComprobanteCFDI)this.Comprobante).TipoDeCambio;
@@ -331,7 +336,7 @@ namespace AdaptadorCFD
                 foreach (ImpuestoLocal local in locales)
                 {
                     string tipo = esRetencion(local) ? "Retencion" : "Traslado";
-                    implocal.AppendChild(CrearElemento(doc, "implocal", tipo + "esLocales", "http://www.sat.gob.mx/implocal",
+                    implocal.AppendChild(CrearElemento(doc, "implocal", esRetencion(local) ? "RetencionesLocales" : "TrasladosLocales", "http://www.sat.gob.mx/implocal",
                         esRetencion(local) ? "ImpLocRetenido" : "ImpLocTrasladado", local.Nombre ?? local.Tipo,
                         "Tasade" + tipo, local.Tasa.ToString("0.00"), "Importe", local.Importe.ToString("0.00")));
                 }
@@ -376,7 +381,7 @@ namespace AdaptadorCFD
         }
 
         /// <summary>
-        /// Certificate, folio, seal and certificate number. Both the source and the target must
+        /// Certificate, folio, seal, certificate number and place of issue. Both the source and the target must
         /// derive from ComprobanteSAT.
         /// </summary>
         private void PasarDatosComprobanteSAT(ref ComprobanteSAT nuevoComprobante)
@@ -385,6 +390,7 @@ namespace AdaptadorCFD
             nuevoComprobante.Folio = ((ComprobanteSAT)this.Comprobante).Folio;
             nuevoComprobante.Sello = ((ComprobanteSAT)this.Comprobante).Sello;
             nuevoComprobante.NoCertificado = ((ComprobanteSAT)this.Comprobante).NoCertificado;
+            nuevoComprobante.LugarExpedicion = ((ComprobanteSAT)this.Comprobante).LugarExpedicion;
         }
 
         /// <summary>
@@ -570,6 +576,23 @@ namespace AdaptadorCFD
             }
             impuestos.Retenciones = comprobanteImpuestos.Retenciones;
             impuestos.Traslados = comprobanteImpuestos.Traslados;
+            // A DotnetXML invoice, as the TXT reader builds it, holds its taxes on each line item:
+            // when it lists none of its own they are gathered here by tax (and rate).
+            ComprobanteDotnetXML dotnet = this.Comprobante as ComprobanteDotnetXML;
+            if (dotnet != null && dotnet.Conceptos != null)
+            {
+                ImpuestoTraslado[] traslados = dotnet.Conceptos.Where(c => c.ImpuestoTrasladadoConcepto != null)
+                    .GroupBy(c => new { c.ImpuestoTrasladadoConcepto, c.TasaImpuestoTrasladadoConcepto })
+                    .Select(g => new ImpuestoTraslado { Impuesto = (TrasladoTipoImpuesto)Enum.Parse(typeof(TrasladoTipoImpuesto), g.Key.ImpuestoTrasladadoConcepto),
+                        Tasa = g.Key.TasaImpuestoTrasladadoConcepto, Importe = g.Sum(c => c.ImporteImpuestoTrasladadoConcepto) }).ToArray();
+                ImpuestoRetencion[] retenciones = dotnet.Conceptos.Where(c => c.ImpuestoRetenidoConcepto != null).GroupBy(c => c.ImpuestoRetenidoConcepto)
+                    .Select(g => new ImpuestoRetencion { Impuesto = (RetencionTipoImpuesto)Enum.Parse(typeof(RetencionTipoImpuesto), g.Key),
+                        Importe = g.Sum(c => c.ImporteImpuestoRetenidoConcepto) }).ToArray();
+                if ((impuestos.Traslados == null || impuestos.Traslados.Length == 0) && traslados.Length > 0)
+                    impuestos.Traslados = traslados;
+                if ((impuestos.Retenciones == null || impuestos.Retenciones.Length == 0) && retenciones.Length > 0)
+                    impuestos.Retenciones = retenciones;
+            }
             impuestos.TotalImpuestosRetenidos = comprobanteImpuestos.TotalImpuestosRetenidos;
             impuestos.TotalImpuestosTrasladados = comprobanteImpuestos.TotalImpuestosTrasladados;
         }

@@ -128,7 +128,10 @@ namespace AdaptadorCFD
             }
             else if (Comprobante.GetType() == typeof(ComprobanteDotnetXML))
             {
-                serializador = new XmlSerializer(typeof(ComprobanteDotnetXML));
+                // Versions 2.0 and 3.0 are written in the 3-1 namespace they are read from.
+                serializador = Comprobante.Version == "2.0" || Comprobante.Version == "3.0"
+                    ? new XmlSerializer(typeof(ComprobanteDotnetXML), ComprobanteDotnetXML.SobrescriturasVersion31())
+                    : new XmlSerializer(typeof(ComprobanteDotnetXML));
             }
             else
             {

@@ -148,7 +148,7 @@ namespace AdaptadorCFD
 
             //validar emisor siempre es el renglon 0
             if (lineas[0].Contains("EMISOR"))
-                ValidarDatosEmisor(lineas[0], (lineas[1] == "3.2" || lineas[1] == "2.2"), ref errores);
+                ValidarDatosEmisor(lineas[0], (lineas[2].Split('|')[2] == "3.2" || lineas[2].Split('|')[2] == "2.2"), ref errores);
             else
                 errores.Add("El renglon del Emisor no se encuentra en el comprobante");
 
@@ -460,7 +460,7 @@ namespace AdaptadorCFD
             else if (!Regex.IsMatch(datos[2], EXPRESION_RFC_CFDI))
                 errores.Add("El RFC del emisor esta incorrecto");
 
-            if (validarRegimen && datos.Length < 3 && datos.Length >= 3 && string.IsNullOrEmpty(datos[3]))
+            if (validarRegimen && (datos.Length < 4 || string.IsNullOrEmpty(datos[3])))
                 errores.Add("El Regimen Fiscal el emisor no ha sido indicado.");
         }
 

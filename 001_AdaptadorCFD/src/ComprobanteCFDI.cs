@@ -1,4 +1,5 @@
 using System.IO;
+using System.Reflection;
 using System.Xml;
 using System.Xml.Schema;
 using System.Xml.Serialization;
@@ -73,9 +74,11 @@ namespace AdaptadorCFD {
         }
 
         /// <summary>
-        /// Unlike ProbarCFDValido, this body performs no check and returns normally for any input.
+        /// Validates against the cfdv3.xsd resource embedded in this assembly, as ProbarCFDValido
+        /// does with cfdv22.xsd.
         /// </summary>
         public static void ProbarCFDIValido(TextReader datos) {
+            ProbarXMLValido(datos, new StreamReader(Assembly.GetExecutingAssembly().GetManifestResourceStream("AdaptadorCFD.Referencias.cfdv3.xsd")));
         }
     }
 }

@@ -34,6 +34,8 @@ namespace AdaptadorCFD.Tests
             Assert.Contains("total=\"1160.00\"", xml);
             Assert.Contains("totalImpuestosTrasladados=\"160.00\"", xml);
             Assert.Contains("descripcion=\"Tornillo de acero\" valorUnitario=\"500.00\" importe=\"1000.00\"", xml);
+            Assert.Contains("<Traslado impuesto=\"IVA\" tasa=\"16\" importe=\"160.00\" />", xml);
+            Assert.Equal(1160.00m, Assert.IsType<ComprobanteCFDI>(ArchivoFactory.ObtenerArchivo(xml).Comprobante).Total);
         }
 
         [Fact]
@@ -52,13 +54,14 @@ namespace AdaptadorCFD.Tests
         [Fact]
         public void TxtMalFormadoListaSusErrores()
         {
-            string factura = Factura.Replace("AAA010101AAA", "NO-ES-RFC").Replace("|PAGO EN UNA SOLA EXHIBICION|", "||");
+            string factura = Factura.Replace("AAA010101AAA", "NO-ES-RFC").Replace("|PAGO EN UNA SOLA EXHIBICION|", "||").Replace("|Regimen General|", "||");
 
             var archivo = Assert.IsType<ArchivoTXT>(ArchivoFactory.ObtenerArchivo(factura));
 
             Assert.Null(archivo.Comprobante);
             Assert.Contains("El RFC del emisor esta incorrecto", archivo.Errores);
             Assert.Contains("El comprobante no tiene forma de pago", archivo.Errores);
+            Assert.Contains("El Regimen Fiscal el emisor no ha sido indicado.", archivo.Errores);
         }
 
         [Fact]

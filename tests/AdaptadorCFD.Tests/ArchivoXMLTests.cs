@@ -15,12 +15,12 @@ namespace AdaptadorCFD.Tests
             "<Conceptos><Concepto cantidad='1' descripcion='Servicio' valorUnitario='100.00' importe='100.00'/></Conceptos>" +
             "<Impuestos totalImpuestosTrasladados='16.00'><Traslados><Traslado impuesto='IVA' tasa='16' importe='16.00'/></Traslados></Impuestos>";
 
-        private const string Cfd22 =
+        internal const string Cfd22 =
             "<Comprobante xmlns='http://www.sat.gob.mx/cfd/2' version='2.2' serie='B' folio='15' fecha='2012-05-10T10:30:00' " +
             "noAprobacion='1' anoAprobacion='2012' formaDePago='CONTADO' subTotal='100.00' total='116.00' tipoDeComprobante='ingreso' Moneda='MXN'>" +
             Partes + "</Comprobante>";
 
-        private static readonly string Cfdi32Timbrado =
+        internal static readonly string Cfdi32Timbrado =
             "<cfdi:Comprobante xmlns:cfdi='http://www.sat.gob.mx/cfd/3' xmlns:tfd='http://www.sat.gob.mx/TimbreFiscalDigital' version='3.2' serie='C' folio='9' " +
             "fecha='2012-05-10T10:30:00' formaDePago='CONTADO' subTotal='100.00' total='116.00' tipoDeComprobante='ingreso'>" +
             Partes.Replace("<", "<cfdi:").Replace("<cfdi:/", "</cfdi:") +
@@ -69,6 +69,7 @@ namespace AdaptadorCFD.Tests
         public void XmlQueRompeSuEsquemaSeRechaza()
         {
             Assert.Throws<XmlSchemaValidationException>(() => ArchivoFactory.ObtenerArchivo(Cfd22.Replace(" total='116.00'", "")));
+            Assert.Throws<XmlSchemaValidationException>(() => ArchivoFactory.ObtenerArchivo(Cfdi32Timbrado.Replace(" total='116.00'", "")));
             Assert.Throws<XmlSchemaValidationException>(() => ArchivoFactory.ObtenerArchivo(DotnetXml32.Replace("<Receptor rfc='XAXX010101000'", "<Receptor")));
             Assert.Throws<XmlSchemaValidationException>(() => ArchivoFactory.ObtenerArchivo(
                 DotnetXml32.Replace("xsd/3-2' version='3.2'", "xsd/3-1' version='3.0'").Replace("<Conceptos>", "<Conceptos><Concepto/>")));

@@ -1,3 +1,4 @@
+using System.IO;
 using System.Linq;
 using System.Xml;
 using AdaptadorCFD;
@@ -36,6 +37,38 @@ namespace AdaptadorCFD.Tests
         }
 
         [Fact]
+        public void TxtACfdiDesglosaLosImpuestosDeSusConceptos()
+        {
+            string factura = ArchivoTXTTests.Emisor + ArchivoTXTTests.Receptor +
+                "|COMPROBANTE|3.2|A|10/05/2012|CONTADO|2000.00|2060.00|EFECTIVO|INGRESO|MXN|1||16||FAC-79||false||\r\n" +
+                "|CONCEPTO|1|PIEZA||Uno|500.00|500.00|IVA|16|80.00|||\r\n|CONCEPTO|1|PIEZA||Dos|500.00|500.00|IEPS|16|80.00|||\r\n" +
+                "|CONCEPTO|1|SERVICIO||Tres|1000.00|1000.00||||ISR|100.00|TRASLADO|ISH|3||\r\n";
+
+            ComprobanteCFDI cfdi = ArchivoFactory.ObtenerArchivo(factura).ConvertirCFDI();
+
+            Assert.Equal(new[] { "IVA 16 80.00", "IEPS 16 80.00" }, cfdi.Impuestos.Traslados.Select(t => t.Impuesto + " " + t.Tasa + " " + t.Importe));
+            Assert.Equal("ISR 100.00", cfdi.Impuestos.Retenciones.Select(r => r.Impuesto + " " + r.Importe).Single());
+            Assert.Equal("ISH", Elemento(cfdi.Complemento, "implocal:ImpuestosLocales")["implocal:TrasladosLocales"].GetAttribute("ImpLocTrasladado"));
+        }
+
+        [Fact]
+        public void CfdYCfdiConservanMonedaYLugarDeExpedicion()
+        {
+            var cfd = new ArchivoXML { Comprobante = ArchivoFactory.ObtenerArchivo(
+                ArchivoXMLTests.Cfd22.Replace("Moneda='MXN'", "Moneda='USD' TipoCambio='12.90' LugarExpedicion='Puebla, Puebla'")).Comprobante };
+            var cfdi = new ArchivoXML { Comprobante = ArchivoFactory.ObtenerArchivo(
+                ArchivoXMLTests.Cfdi32Timbrado.Replace("version='3.2'", "version='3.2' Moneda='EUR' TipoCambio='17.25'")).Comprobante };
+
+            ComprobanteCFDI aCfdi = cfd.ConvertirCFDI();
+            ComprobanteDotnetXML aDotnet = cfd.ConvertirDotnetXML();
+            ComprobanteCFD aCfd = cfdi.ConvertirCFD();
+
+            Assert.Equal("USD 12.90 Puebla, Puebla", aCfdi.Moneda + " " + aCfdi.TipoDeCambio + " " + aCfdi.LugarExpedicion);
+            Assert.Equal("USD 12.90", aDotnet.Moneda + " " + aDotnet.TipoDeCambio);
+            Assert.Equal("EUR 17.25", aCfd.Moneda + " " + aCfd.TipoCambio);
+        }
+
+        [Fact]
         public void CfdiADotnetXmlConservaDonatariasYEducacion()
         {
             var archivo = new ArchivoXML { Comprobante = ArchivoFactory.ObtenerArchivo(Donativo).ConvertirCFD() };
@@ -55,15 +88,19 @@ namespace AdaptadorCFD.Tests
             var original = (ComprobanteDotnetXML)ArchivoFactory.ObtenerArchivo(ArchivoTXTTests.Factura).Comprobante;
             original.Version = "3.0";
 
-            string xml = original.Serialize();
-            var leido = Assert.IsType<ComprobanteDotnetXML>(ArchivoFactory.ObtenerArchivo(xml).Comprobante);
+            var escrito = new StringWriter();
+            new ArchivoXML { Comprobante = original }.SerializarComprobante(escrito);
 
-            Assert.Contains("xmlns=\"http://www.facturadorelectronico.com/xsd/3-1\"", xml);
-            Assert.Equal("3.0", leido.Version);
-            Assert.Equal("Cliente Uno SA", leido.Receptor.Nombre);
-            Assert.Equal("Tornillo de acero", leido.Conceptos[0].Descripcion);
-            Assert.Equal(160.00m, leido.Impuestos.TotalImpuestosTrasladados);
-            Assert.Equal("USD", leido.Moneda);
+            foreach (string xml in new[] { original.Serialize(), escrito.ToString() })
+            {
+                var leido = Assert.IsType<ComprobanteDotnetXML>(ArchivoFactory.ObtenerArchivo(xml).Comprobante);
+                Assert.Contains("xmlns=\"http://www.facturadorelectronico.com/xsd/3-1\"", xml);
+                Assert.Equal("3.0", leido.Version);
+                Assert.Equal("Cliente Uno SA", leido.Receptor.Nombre);
+                Assert.Equal("Tornillo de acero", leido.Conceptos[0].Descripcion);
+                Assert.Equal(160.00m, leido.Impuestos.TotalImpuestosTrasladados);
+                Assert.Equal("USD", leido.Moneda);
+            }
         }
     }
 }

@@ -248,7 +248,7 @@ namespace CFD
 
                         if (stream != null)
                         {
-                            Attachment attachment = new Attachment(stream, contentType);
+                            Attachment attachment = new Attachment(stream, attach["FILE_NAME"].ToString(), contentType);
                             attachment.ContentDisposition.FileName = attach["FILE_NAME"].ToString();
                             _mail.Attachments.Add(attachment);
                         }

@@ -145,6 +145,8 @@ namespace CFD
             nodoComprobanteCFDI.SetAttribute("certificado", cfdi.Certificado);
             validarValorAtributoXML(ref nodoComprobanteCFDI, "condicionesDePago", cfdi.CondicionesPago);
             validarValorAtributoXML(ref nodoComprobanteCFDI, "subTotal", FormatoMonedaXML(cfdi.Subtotal));
+            validarValorAtributoXML(ref nodoComprobanteCFDI, "descuento", string.IsNullOrEmpty(cfdi.Descuento) ? null : FormatoMonedaXML(cfdi.Descuento));
+            validarValorAtributoXML(ref nodoComprobanteCFDI, "motivoDescuento", cfdi.MotivoDescuento);
             validarValorAtributoXML(ref nodoComprobanteCFDI, "TipoCambio", cfdi.TipoDeCambio);
             validarValorAtributoXML(ref nodoComprobanteCFDI, "Moneda", cfdi.Moneda);
             validarValorAtributoXML(ref nodoComprobanteCFDI, "total", FormatoMonedaXML(cfdi.Total));

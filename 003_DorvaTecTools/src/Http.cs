@@ -24,9 +24,8 @@ namespace DorvaTec.Tools
                     {
                     string file = Path.GetFileName(url);
                     FileStream fs = File.Create(Path.Combine(path, file));
-                    StreamReader reader = new StreamReader(response.GetResponseStream(), Encoding.UTF8);
-                    byte[] contentBytes = Encoding.UTF8.GetBytes(reader.ReadToEnd());
-                    fs.Write(contentBytes, 0, contentBytes.Length);
+                    Stream reader = response.GetResponseStream();
+                    reader.CopyTo(fs);
                     reader.Close();
                     fs.Close();
                     }

@@ -229,7 +229,7 @@ namespace DorvaTec.Tools {
         public static string GetContentType(string fileName) {
             // This default is returned when the extension has no registry entry or the registry
             // lookup throws.
-            string contentType = "application/octetstream";
+            string contentType = "application/octet-stream";
             // Path.GetExtension includes the leading dot, which matches the key names under
             // HKEY_CLASSES_ROOT, for example ".pdf". A file name without an extension yields an
             // empty key.

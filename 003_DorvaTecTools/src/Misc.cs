@@ -182,9 +182,10 @@ namespace DorvaTec.Tools {
         /// <param name="controls">Control donde se escribiran los datos</param>
         public static void SetFormCollection(DataRow datos, Control.ControlCollection controls) {
             var tmp = new DataView(datos.Table);
-            // Always uses the first row of the table's default view, not necessarily the row that
-            // was passed in. An empty table throws IndexOutOfRangeException.
-            SetFormCollection(tmp[0], controls);
+            // The row is shown through its own DataRowView in a view of its table.
+            foreach (DataRowView fila in tmp)
+                if (fila.Row == datos)
+                    SetFormCollection(fila, controls);
         }
 
         /// <summary>

@@ -266,9 +266,10 @@ namespace DorvaTec.Tools {
                 }
 
                 // Empty groups add neither words nor a scale word, for example 1000000 gives "UN
-                // MILLONES" with no "MIL".
+                // MILLONES" with no "MIL". Thousands of millions over an empty millions group
+                // still say "MILLONES", as in "UN MIL MILLONES".
                 if (sOut.Length > 0)
-                    sReturn = sOut + this.bT3[iCount] + sReturn;
+                    sReturn = sOut + this.bT3[iCount] + (iCount == 4 && Numero / 1000000 % 1000 == 0 ? "MILLONES " : "") + sReturn;
 
                 if (Valor.Length > 3) {
                     Valor = Valor.Substring(0, Valor.Length - 3);
@@ -358,8 +359,9 @@ namespace DorvaTec.Tools {
                 this.strParteReal = "00";
 
             // These replacements match the exact case "Pesos". Another currency text keeps
-            // "MILLONES" without "DE". "UN MILLONES" is fixed regardless of currency.
-            return (this.strParteEntera + " " + Moneda + " " + this.strParteReal + "/100 ").Replace("MILLONES Pesos", "MILLONES DE Pesos").Replace("UN MILLONES", "UN MILLON");
+            // "MILLONES" without "DE". A leading "UN MILLONES" is fixed regardless of currency.
+            string palabras = (this.strParteEntera + " " + Moneda + " " + this.strParteReal + "/100 ").Replace("MILLONES Pesos", "MILLONES DE Pesos");
+            return palabras.StartsWith("UN MILLONES") ? "UN MILLON" + palabras.Substring("UN MILLONES".Length) : palabras;
         }
 
         /// <summary>

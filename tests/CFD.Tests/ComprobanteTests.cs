@@ -85,6 +85,9 @@ namespace CFD.Tests
                     "2|PIEZA|Tornillo de acero|500.0000|1000.0000|160.0000|IVA|16.0000|160.0000||", cfdi.CadenaOriginal);
                 Assert.True(rsa.VerifyData(Encoding.UTF8.GetBytes(cfdi.CadenaOriginal), "SHA1", Convert.FromBase64String(cfdi.SelloDigital)));
                 Assert.Equal("UN MIL CIENTO SESENTA Pesos 00/100 M.N.", cfdi.ImporteEnLetra());
+                cfdi.Descuento = "1000.00";
+                cfdi.MotivoDescuento = "Pronto pago";
+                Assert.Contains("subTotal=\"1000.0000\" descuento=\"1000.0000\" motivoDescuento=\"Pronto pago\"", new Xml().GenerarXml(cfdi));
 
                 string sello = cfdi.SelloDigital;
                 HSM.HSM.Configurar("sellador", "secreto");

@@ -39,6 +39,7 @@ namespace CFD.Tests
                 Assert.Contains("Subject: Factura A-15", recibido);
                 Assert.Contains("A-15.xml", recibido);
                 Assert.Contains(Convert.ToBase64String(Encoding.ASCII.GetBytes("%PDF-1.4 factura")), recibido);
+                Assert.Contains("content-type: application/octet-stream; name=A-15.pdf", recibido, StringComparison.OrdinalIgnoreCase);
                 Assert.DoesNotContain("falta.png", recibido);
             }
         }

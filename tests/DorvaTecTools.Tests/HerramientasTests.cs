@@ -17,6 +17,9 @@ namespace DorvaTecTools.Tests
 
             Assert.Equal("UN MIL DOSCIENTOS TREINTA Y CUATRO Pesos 56/100 ", num.MonedaAPalabras("1234.56", "Pesos"));
             Assert.Equal("UN MILLON DE Pesos 00/100 ", num.MonedaAPalabras("1000000", "Pesos"));
+            Assert.Equal("VEINTIUN MILLONES DE Pesos 00/100 ", num.MonedaAPalabras("21000000", "Pesos"));
+            Assert.Equal("UN MIL MILLONES DE Pesos 00/100 ", num.MonedaAPalabras("1000000000", "Pesos"));
+            Assert.Equal("CINCO MIL MILLONES CIENTO VEINTITRES MIL", num.EnteroAPalabras("5000123000"));
             Assert.Equal("NO Pesos 50/100 ", num.MonedaAPalabras("0.50", "Pesos"));
             Assert.Equal("ONE HUNDRED TWENTY 05/100 EE.UU.", num.CurrencyToWords("120.05"));
             Assert.Equal("VEINTIUN", num.EnteroAPalabras("21"));
@@ -63,13 +66,17 @@ namespace DorvaTecTools.Tests
             Directory.CreateDirectory(carpeta);
             using (var http = new ServidorHttp())
             {
-                http.Archivos["/docs/factura.xml"] = Encoding.UTF8.GetBytes("<Comprobante total=\"116.00\"/>");
+                http.Archivos["/docs/factura.xml"] = Encoding.UTF8.GetBytes("<Comprobante nombre=\"Compañía\" total=\"116.00\"/>");
+                byte[] png = { 0x89, 0x50, 0x4E, 0x47, 0x0D, 0x0A, 0x1A, 0x0A, 0xFF, 0x00, 0xC3 };
+                http.Archivos["/docs/cbb.png"] = png;
 
                 Http.Download(http.Direccion + "docs/factura.xml", carpeta, out Exception error);
                 Http.Download(http.Direccion + "docs/falta.xml", carpeta, out Exception noEncontrado);
+                Http.Download(http.Direccion + "docs/cbb.png", carpeta, out error);
 
                 Assert.Null(error);
-                Assert.Equal("<Comprobante total=\"116.00\"/>", File.ReadAllText(Path.Combine(carpeta, "factura.xml")));
+                Assert.Equal(http.Archivos["/docs/factura.xml"], File.ReadAllBytes(Path.Combine(carpeta, "factura.xml")));
+                Assert.Equal(png, File.ReadAllBytes(Path.Combine(carpeta, "cbb.png")));
                 Assert.NotNull(noEncontrado);
                 Assert.False(File.Exists(Path.Combine(carpeta, "falta.xml")));
             }

@@ -19,6 +19,7 @@ namespace DorvaTecTools.Tests
             tabla.Columns.Add("Activo", typeof(bool));
             tabla.Columns.Add("Importe", typeof(decimal));
             tabla.Columns.Add("Alta", typeof(DateTime));
+            tabla.Rows.Add("Otro cliente", false, 1m, new DateTime(2011, 1, 1));
             DataRow renglon = tabla.Rows.Add("Cliente Uno", true, 1500.25m, new DateTime(2012, 5, 10));
             using (var forma = new Form())
             {

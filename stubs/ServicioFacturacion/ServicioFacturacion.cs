@@ -1,7 +1,8 @@
 // Stand-in for the remote invoicing web service (the stamping service at the connector's
 // "Servicio" address), which can't be had here. It listens with HttpListener on 127.0.0.1 at the
-// port given on its command line, accepts only the user and password given there, and speaks the
-// SOAP 1.1 of both of the connector's clients (document/literal wrapped in http://tempuri.org/,
+// port given on its command line, accepts only the user and password given there, the password in
+// the form the connector stores and sends it (the lower-case hex MD5 of the one given here, as
+// Configuracion.Guardar writes it with Crypt.MD5), and speaks the SOAP 1.1 of both of the connector's clients (document/literal wrapped in http://tempuri.org/,
 // replies as a Respuesta data contract). It does the work on what it receives: it stamps a CFDI
 // (XML 3.2 or 3.3, or a TXT invoice read and converted by 001_AdaptadorCFD) with a
 // TimbreFiscalDigital and a new UUID, keeps what it stamped in memory, cancels, reports the
@@ -84,7 +85,7 @@ namespace ServicioFacturacion
         {
             _puerto = puerto;
             _usuario = usuario;
-            _contrasenia = contrasenia;
+            _contrasenia = new DorvaTec.Tools.Crypt().MD5(contrasenia);
         }
 
         public void Iniciar()
@@ -121,9 +122,10 @@ namespace ServicioFacturacion
             catch (Exception ex)
             {
                 Console.Error.WriteLine(ex);
-                contexto.Response.StatusCode = 500;
+                // Once the headers are sent, or the client has gone, only this request ends.
+                try { contexto.Response.StatusCode = 500; } catch (InvalidOperationException) { }
             }
-            contexto.Response.Close();
+            try { contexto.Response.Close(); } catch (Exception ex) { Console.Error.WriteLine(ex.Message); }
         }
 
         // GET /pdf/<UUID> and /cbb/<UUID>.

@@ -33,7 +33,7 @@ namespace WinConnectorCore.Tests
             foreach (string nombre in new[] { "Para procesar", "Erroneos", "Pendientes", "Para Cancelar", "Para Generar PDF", "Para Consultar", "XML", "PDF", "CBB", "Cancelados" })
                 xml.AppendFormat("<value name=\"{0}\" type=\"string\">{1}</value>", nombre, Path.Combine(carpeta, nombre));
             xml.Append("<value name=\"Servicio\" type=\"string\">http://127.0.0.1:8095/Service1.svc</value>")
-               .Append("<value name=\"Usuario\" type=\"string\">demo</value><value name=\"Contraseña\" type=\"string\">secreto</value>")
+               .Append("<value name=\"Usuario\" type=\"string\">demo</value><value name=\"Contraseña\" type=\"string\">e201994dca9320fc94336603b1cfc970</value>")
                .Append("<value name=\"Crear PDF\" type=\"string\">True</value><value name=\"Tiempo Descarga\" type=\"string\">15</value>")
                .Append("<value name=\"Timeout Respuesta\" type=\"string\">2</value><value name=\"SMTP Enviar Email\" type=\"string\">False</value>")
                .Append("<value name=\"SMTP Contrasenia\" type=\"string\">" + Convert.ToBase64String(Encoding.UTF8.GetBytes("clave smtp")) + "</value>")

@@ -381,8 +381,8 @@ namespace AdaptadorCFD
         }
 
         /// <summary>
-        /// Certificate, folio, seal, certificate number and place of issue. Both the source and the target must
-        /// derive from ComprobanteSAT.
+        /// Certificate, folio, seal, certificate number and place of issue. Both the source and the
+        /// target must derive from ComprobanteSAT.
         /// </summary>
         private void PasarDatosComprobanteSAT(ref ComprobanteSAT nuevoComprobante)
         {

@@ -78,9 +78,10 @@ namespace AdaptadorCFD
         }
 
         /// <summary>
-        /// Splits on every pipe and starts a new section at each keyword token. A keyword must
-        /// match exactly and in upper case; other tokens are trimmed and appended with a trailing
-        /// pipe, e.g. "EMISOR|ABC010203XY1|" becomes "|EMISOR|ABC010203XY1|".
+        /// Splits on every pipe and starts a new section at each keyword token. Every token is
+        /// trimmed, so a keyword that begins a new line is still found; a keyword must then match
+        /// exactly and in upper case. Other tokens are appended with a trailing pipe, e.g.
+        /// "EMISOR|ABC010203XY1|" becomes "|EMISOR|ABC010203XY1|".
         /// </summary>
         private void ParsearCadena(string datos, ref List<string> lineas)
         {
@@ -89,7 +90,7 @@ namespace AdaptadorCFD
 
             foreach (var cadena in datosSeparados)
             {
-                if (cadena.Equals("EMISOR"))
+                if (cadena.Trim().Equals("EMISOR"))
                 {
                     // Skips the empty accumulator so text before the first keyword, or a lone
                     // pipe, does not become a section.
@@ -97,25 +98,25 @@ namespace AdaptadorCFD
                         lineas.Add(nuevaLinea);
                     nuevaLinea = "|EMISOR|";
                 }
-                else if (cadena.Equals("RECEPTOR"))
+                else if (cadena.Trim().Equals("RECEPTOR"))
                 {
                     if (!nuevaLinea.Equals(string.Empty) && !nuevaLinea.Equals("|"))
                         lineas.Add(nuevaLinea);
                     nuevaLinea = "|RECEPTOR|";
                 }
-                else if (cadena.Equals("COMPROBANTE"))
+                else if (cadena.Trim().Equals("COMPROBANTE"))
                 {
                     if (!nuevaLinea.Equals(string.Empty) && !nuevaLinea.Equals("|"))
                         lineas.Add(nuevaLinea);
                     nuevaLinea = "|COMPROBANTE|";
                 }
-                else if (cadena.Equals("EXPEDIDOEN"))
+                else if (cadena.Trim().Equals("EXPEDIDOEN"))
                 {
                     if (!nuevaLinea.Equals(string.Empty) && !nuevaLinea.Equals("|"))
                         lineas.Add(nuevaLinea);
                     nuevaLinea = "|EXPEDIDOEN|";
                 }
-                else if (cadena.Equals("CONCEPTO"))
+                else if (cadena.Trim().Equals("CONCEPTO"))
                 {
                     if (!nuevaLinea.Equals(string.Empty) && !nuevaLinea.Equals("|"))
                         lineas.Add(nuevaLinea);
@@ -140,21 +141,21 @@ namespace AdaptadorCFD
             int comienzoConceptos = 0;
 
             //validar comprobante siempre es el renglon 2
-            if (lineas[2].Contains("COMPROBANTE"))
+            if (lineas.Count > 2 && lineas[2].Contains("COMPROBANTE"))
                 ValidarDatosComprobante(lineas[2], ref errores);
             else
                 errores.Add("El renglon del Comprobante no se encuentra en el comprobante");
 
 
             //validar emisor siempre es el renglon 0
-            if (lineas[0].Contains("EMISOR"))
-                ValidarDatosEmisor(lineas[0], (lineas[2].Split('|')[2] == "3.2" || lineas[2].Split('|')[2] == "2.2"), ref errores);
+            if (lineas.Count > 0 && lineas[0].Contains("EMISOR"))
+                ValidarDatosEmisor(lineas[0], lineas.Count > 2 && (lineas[2].Split('|')[2] == "3.2" || lineas[2].Split('|')[2] == "2.2"), ref errores);
             else
                 errores.Add("El renglon del Emisor no se encuentra en el comprobante");
 
 
             //validar receptor siempre es el renglon 1
-            if (lineas[1].Contains("RECEPTOR"))
+            if (lineas.Count > 1 && lineas[1].Contains("RECEPTOR"))
                 ValidarDatosReceptor(lineas[1], ref errores);
             else
                 errores.Add("El renglon del Receptor no se encuentra en el comprobante");
@@ -213,7 +214,8 @@ namespace AdaptadorCFD
             else
             {
                 double version;
-                double.TryParse(datos[(int)enumComprobanteTxt], out version);
+                if (!double.TryParse(datos[(int)enumComprobanteTxt], NumberStyles.Number, CultureInfo.InvariantCulture, out version))
+                    errores.Add("La version del comprobante no tiene el formato correcto");
             }
 
 

@@ -147,7 +147,7 @@ namespace AdaptadorCFD
       try {
         XmlReaderSettings settings = new XmlReaderSettings();
         settings.ValidationType = ValidationType.Schema;
-        settings.ProhibitDtd = false;
+        settings.DtdProcessing = DtdProcessing.Prohibit;
         settings.XmlResolver = null;
         settings.ValidationEventHandler += new ValidationEventHandler(settings_ValidationEventHandler);
         XmlReader sc = XmlReader.Create(schema);

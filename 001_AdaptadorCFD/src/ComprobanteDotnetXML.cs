@@ -400,10 +400,10 @@ namespace AdaptadorCFD
             try
             {
                 ns.Serialize(writer, this);
-                writer.Close();
             }
-            catch
+            finally
             {
+                writer.Close();
             }
             // The buffer is read after the writer is closed, because closing flushes pending
             // output into the memory stream.
@@ -485,8 +485,6 @@ namespace AdaptadorCFD
         /// <param name="reader">El <see cref="System.Xml.XmlReader" /> del flujo del objeto que se va a deserializar.</param>
         public void ReadXml(XmlReader reader)
         {
-            const string namespaceCFDi = "http://www.facturadorelectronico.com/xsd/3-1";
-            
             #region Convertir XmlReader a xml
 
             var data = new XmlDocument();
@@ -497,6 +495,8 @@ namespace AdaptadorCFD
             // values stay as they were.
             if (data.DocumentElement != null)
             {
+                // The elements are looked up in the root's namespace, 3-1 or 3-2.
+                string namespaceCFDi = data.DocumentElement.NamespaceURI;
                 // Root attributes are loaded first, so Version and the other header values are set
                 // before the nested elements are read.
                 LoadComprobanteFromXml(data);
@@ -721,7 +721,7 @@ namespace AdaptadorCFD
                         }
                 }
 
-                foreach (XmlElement node in data.ChildNodes)
+                foreach (XmlElement node in data.ChildNodes.OfType<XmlElement>())
                 {
                     // Child elements without attributes are skipped entirely, so their address
                     // objects are neither created nor reset.

@@ -52,6 +52,16 @@ namespace AdaptadorCFD.Tests
         }
 
         [Fact]
+        public void SeccionesQueEmpiezanLineaSinBarra()
+        {
+            var comprobante = Assert.IsType<ComprobanteDotnetXML>(ArchivoFactory.ObtenerArchivo(Factura.Replace("\r\n|", "\r\n")).Comprobante);
+
+            Assert.Equal("Cliente Uno SA", comprobante.Receptor.Nombre);
+            Assert.Equal("FAC-77", comprobante.NoComprobante);
+            Assert.Equal("Tornillo de acero", comprobante.Conceptos[0].Descripcion);
+        }
+
+        [Fact]
         public void TxtMalFormadoListaSusErrores()
         {
             string factura = Factura.Replace("AAA010101AAA", "NO-ES-RFC").Replace("|PAGO EN UNA SOLA EXHIBICION|", "||").Replace("|Regimen General|", "||");

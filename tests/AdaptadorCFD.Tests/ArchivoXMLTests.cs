@@ -63,6 +63,12 @@ namespace AdaptadorCFD.Tests
             Assert.Equal("N-1", comprobante.NoComprobante);
             Assert.Equal("T1", comprobante.Emisor.ExpedidoEn.NoTienda);
             Assert.Equal("Servicio", comprobante.Conceptos[0].Descripcion);
+
+            var leido = new ComprobanteDotnetXML();
+            leido.ReadXml(System.Xml.XmlReader.Create(new StringReader(DotnetXml32)));
+            Assert.Equal("AAA010101AAA", leido.Emisor.RFC);
+            Assert.Equal("Cliente Uno SA", leido.Receptor.Nombre);
+            Assert.Equal("Servicio", leido.Conceptos[0].Descripcion);
         }
 
         [Fact]

@@ -101,6 +101,8 @@ namespace AdaptadorCFD.Tests
                 Assert.Equal(160.00m, leido.Impuestos.TotalImpuestosTrasladados);
                 Assert.Equal("USD", leido.Moneda);
             }
+            original.TipoDeComprobante = (TipoDeComprobante)42;
+            Assert.Throws<System.InvalidOperationException>(() => original.Serialize());
         }
     }
 }

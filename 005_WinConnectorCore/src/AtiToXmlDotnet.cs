@@ -171,7 +171,7 @@ namespace WinConnector.Core
 				XmlAttribute fecha = docXml.CreateAttribute("fecha");
 				XmlNodeList conceptos = docXml.GetElementsByTagName("Concepto");
 				listaConceptos = (from c in listaConceptos.Skip(1)
-								  where !c.Contains("descripciontextolibre")
+								  where !c.ToUpper().Contains("DESCRIPCIONTEXTOLIBRE")
 								  select c).ToList<String>();
 				listaConceptos.Add("/comprobante/conceptos/concepto/informacionaduanera");
 				foreach (String nodo in listaConceptos)
@@ -349,7 +349,7 @@ namespace WinConnector.Core
 			// Free-text description lines must be removed here, since they also start with
 			// DESCRIPCION and would overwrite the descripcion attribute.
 			listaConceptos = (from c in listaConceptos.Skip(1)
-								where !c.Contains("descripciontextolibre")
+								where !c.ToUpper().Contains("DESCRIPCIONTEXTOLIBRE")
                               select c).ToList<String>();
 			listaConceptos.Add("/Comprobante/Conceptos/Concepto");
 			foreach (String nodo in listaConceptos)

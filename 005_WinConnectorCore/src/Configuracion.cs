@@ -153,9 +153,9 @@ namespace WinConnector.Core
         ///  </summary>
         public Configuracion()
         {
-            // Opening under LocalMachine with full control needs administrator rights; without
-            // them this throws instead of falling back to the create below.
-            _registro = Registry.LocalMachine.OpenSubKey(CLAVE_REGISTRO, RegistryKeyPermissionCheck.ReadWriteSubTree, RegistryRights.FullControl);
+            // The key is opened for reading only, which needs no administrator rights; Guardar
+            // opens it for writing.
+            _registro = Registry.LocalMachine.OpenSubKey(CLAVE_REGISTRO);
             if (_registro == null)
             {
                 // First run: the key is made so that later SetValue calls in Guardar have a key to
@@ -234,8 +234,7 @@ namespace WinConnector.Core
                     // the registry, so even the XML path needs access to that key.
                     XmlSerializer xmlSerializer = new XmlSerializer(typeof(Configuracion));
 
-                    // Only the fields copied below come from the file; folders for XML, PDF,
-                    // cancellations, timeouts and flags stay at their defaults.
+                    // Every setting that the registry holds is copied from the file.
                     Configuracion cfgsettings = (Configuracion)xmlSerializer.Deserialize(reader);
                     this.DireccionServicio = cfgsettings.DireccionServicio;
                     this.Usuario = cfgsettings.Usuario;
@@ -244,16 +243,32 @@ namespace WinConnector.Core
                     this.CarpetaParaProcesar = cfgsettings.CarpetaParaProcesar;
                     this.CarpetaPendientes = cfgsettings.CarpetaPendientes;
                     this.CarpetaErroneos = cfgsettings.CarpetaErroneos;
+                    this.CarpetaParaCancelar = cfgsettings.CarpetaParaCancelar;
+                    this.CarpetaParaGenerarPDF = cfgsettings.CarpetaParaGenerarPDF;
+                    this.CarpetaParaConsultar = cfgsettings.CarpetaParaConsultar;
+                    this.CarpetaXML = cfgsettings.CarpetaXML;
+                    this.CarpetaPDF = cfgsettings.CarpetaPDF;
+                    this.CarpetaCBB = cfgsettings.CarpetaCBB;
+                    this.CarpetaCancelados = cfgsettings.CarpetaCancelados;
+                    this.CrearPDF = cfgsettings.CrearPDF;
+                    this.CrearCBB = cfgsettings.CrearCBB;
+                    this.CrearPDFCancelado = cfgsettings.CrearPDFCancelado;
+                    this.EsProcesoMultihilo = cfgsettings.EsProcesoMultihilo;
+                    this.TimeoutServicio = cfgsettings.TimeoutServicio;
+                    this.TiempoDescarga = cfgsettings.TiempoDescarga;
+                    this.RespetarNombreOrigen = cfgsettings.RespetarNombreOrigen;
                     // An empty template in the file falls back to the default, as the registry
                     // path does.
                     this.FormatoNombreArchivosProcesados = string.IsNullOrEmpty(cfgsettings.FormatoNombreArchivosProcesados) ? FORMATO_NOMBRE_ARCHIVOS_POR_DEFECTO : cfgsettings.FormatoNombreArchivosProcesados;
 
+                    this.SMTPEnviarEmail = cfgsettings.SMTPEnviarEmail;
                     this.SMTPHost = cfgsettings.SMTPHost;
                     this.SMTPPuerto = cfgsettings.SMTPPuerto;
                     this.SMTPUsuario = cfgsettings.SMTPUsuario;
                     this.SMTPContrasenia = cfgsettings.SMTPContrasenia;
                     this.SMTPAsunto = cfgsettings.SMTPAsunto;
                     this.SMTPCuerpoMensaje = cfgsettings.SMTPCuerpoMensaje;
+                    this.SMTPSsl = cfgsettings.SMTPSsl;
                 }
             }
         }
@@ -660,7 +675,7 @@ namespace WinConnector.Core
         }
 
         /// <summary>
-        /// Writes every setting to the registry key opened by the constructor, after the same
+        /// Writes every setting to the registry key, opened here for writing, after the same
         /// validation, so invalid settings are never saved.
         /// </summary>
         public void Guardar()
@@ -668,6 +683,7 @@ namespace WinConnector.Core
             this.VerificarConfiguracion();
 
             DorvaTec.Tools.Crypt utilerias = new DorvaTec.Tools.Crypt();
+            _registro = Registry.LocalMachine.CreateSubKey(CLAVE_REGISTRO, RegistryKeyPermissionCheck.ReadWriteSubTree);
 
             _registro.SetValue(REGISTRO_ARCHIVOS_PARA_PROCESAR, this.CarpetaParaProcesar);
             _registro.SetValue(REGISTRO_ARCHIVOS_ERRONEOS, this.CarpetaErroneos);
@@ -710,21 +726,19 @@ namespace WinConnector.Core
         }
 
         /// <summary>
-        /// Serializes all public read-write properties, including both passwords as plain text.
+        /// Serializes all public read-write properties. The service password is written as Guardar
+        /// keeps it in the registry: its MD5 once it has been changed. A failure is thrown.
         /// </summary>
         public void Guardar(string xmlFile)
         {
-            try
+            using (StreamWriter sw = new StreamWriter(xmlFile, false))
             {
-                StreamWriter sw = new StreamWriter(xmlFile, false);
                 XmlSerializer xmlSerializer = new XmlSerializer(typeof(Configuracion));
+                Configuracion copia = (Configuracion)this.MemberwiseClone();
+                if (this.CambiarContrasenia)
+                    copia.Contrasenia = new DorvaTec.Tools.Crypt().MD5(this.Contrasenia);
 
-                xmlSerializer.Serialize(sw, this);
-                sw.Close();
-                sw.Dispose();
-            }
-            catch (Exception)
-            {
+                xmlSerializer.Serialize(sw, copia);
             }
         }
         #endregion

@@ -95,6 +95,16 @@ namespace WinConnectorCore.Tests
             Assert.Equal("otro", deArchivo.Usuario);
             Assert.Equal(leida.CarpetaErroneos, deArchivo.CarpetaErroneos);
             Assert.Equal("facturas@example.com", deArchivo.SMTPUsuario);
+            Assert.Equal(leida.CarpetaXML, deArchivo.CarpetaXML);
+            Assert.Equal(leida.CarpetaParaGenerarPDF, deArchivo.CarpetaParaGenerarPDF);
+            Assert.Equal(15, deArchivo.TiempoDescarga);
+            Assert.True(deArchivo.CrearPDF);
+            Assert.True(deArchivo.SMTPEnviarEmail);
+
+            configuracion.Guardar(archivo);
+            Assert.DoesNotContain(">password<", File.ReadAllText(archivo));
+            Assert.Equal("5f4dcc3b5aa765d61d8327deb882cf99", new Configuracion(archivo).Contrasenia);
+            Assert.ThrowsAny<IOException>(() => leida.Guardar(Path.Combine(archivo + ".d", "no-existe", "config.xml")));
         }
 
         [Theory]

@@ -29,6 +29,8 @@ namespace CFD
             DataRowView drGasto = new DorvaTec.Tools.Database().GetRowView("SELECT * FROM ClasificacionDeGastos " +
                                                                    "WHERE pkClasificacionDeGastoId =" + pKImpuestoId
                                                                    );
+            // No matching row leaves the fields empty.
+            if (drGasto == null) return;
 
             _pkClasificacionDeGastoId = Convert.ToInt32(drGasto["pkClasificacionDeGastoId"]);
             _EmisorId = Convert.ToInt32(drGasto["fkEmisorId"]);
@@ -47,6 +49,7 @@ namespace CFD
             DataRowView drGasto = new DorvaTec.Tools.Database().GetRowView("SELECT * FROM ClasificacionDeGastos " +
                                                                    "WHERE fkEmisorId =" + EmisorId + " " +
                                                                    "and Clasificacion='" + Clasificacion.Replace("'", "''") + "'");
+            if (drGasto == null) return;
 
             _pkClasificacionDeGastoId = Convert.ToInt32(drGasto["pkClasificacionDeGastoId"]);
             _EmisorId = Convert.ToInt32(drGasto["fkEmisorId"]);

@@ -121,6 +121,17 @@ namespace CFD
             {
                 CargarComplemento(complemento.ChildNodes);
             }
+            // The taxes, whose loaders read the names of 3.2 and earlier, and the addenda.
+            XmlElement impuestos = xmlDoc.DocumentElement["cfdi:Impuestos"];
+            if (impuestos != null && _version != "3.3")
+            {
+                CargarDatosComprobanteXML(impuestos.SelectNodes("."));
+                if (impuestos["cfdi:Traslados"] != null)
+                    CargarImpuestosTrasladadosComprobanteXML(impuestos["cfdi:Traslados"].ChildNodes);
+                if (impuestos["cfdi:Retenciones"] != null)
+                    CargarImpuestosRetenidosComprobanteXML(impuestos["cfdi:Retenciones"].ChildNodes);
+            }
+            CargarDatosAddendaXML(xmlDoc.DocumentElement.GetElementsByTagName("cfdi:Addenda"));
         }
         /// <summary>
         /// Loads the stamp, the donation data and the local-tax complement from the complement
@@ -1447,16 +1458,15 @@ namespace CFD
                         }
                     }
                 }
-                // This assignment replaces, not appends: when ISR is set, any per-tax retention
-                // text built above is discarded. When IVA is also set, the next block replaces it
-                // again, so the IVA entry wins and ISR drops out.
+                // The ISR and IVA withheld on the invoice replace any per-tax retention text built
+                // above; with both, IVA follows ISR.
                 if (!string.IsNullOrEmpty(_isrRetenido))
                 {
                     impRetenidos = "|ISR|" + _isrRetenido;
                 }
                 if (!string.IsNullOrEmpty(_ivaRetenido))
                 {
-                    impRetenidos = "|IVA|" + _ivaRetenido;
+                    impRetenidos = (string.IsNullOrEmpty(_isrRetenido) ? "" : impRetenidos) + "|IVA|" + _ivaRetenido;
                 }
 
                 // The retention and transfer totals are always appended, even when empty. An empty
@@ -1567,8 +1577,8 @@ namespace CFD
         #region RefactorizacionCFD
         /// <summary>
         /// Asks sp_asigna_folio for the folio, then marks the invoice with status 2 and stamps the
-        /// current time. Any failure, including a folio above 32767, which overflows
-        /// Convert.ToInt16, returns false. In that case the status update may not have run.
+        /// current time. Any failure returns false. In that case the status update may not have
+        /// run.
         /// </summary>
         public bool AsignarFolio(int serieId)
         {
@@ -1579,9 +1589,7 @@ namespace CFD
                 Hashtable ht = new Hashtable();
                 ht.Add("@SerieId", serieId.ToString());
                 ht.Add("@comprobanteId", idComprobante);
-                // Convert.ToInt16 limits the folio to 32767; a larger value throws and lands in
-                // the catch below.
-                _folio = Convert.ToInt16(db.GetProcedure("sp_asigna_folio", ht).Rows[0]["folio"].ToString());
+                _folio = Convert.ToInt32(db.GetProcedure("sp_asigna_folio", ht).Rows[0]["folio"].ToString());
                 //actualizamos el estatus del comprobante
                 NameValueCollection nv = new NameValueCollection();
                 // Setting pkComprobanteId in the collection makes QuickUpdate target this row

@@ -77,9 +77,8 @@ namespace CFD
             {
                 if (_infoAduana != null)
                 {
-                    // Each read appends the customs text again, so reading this property twice
-                    // repeats the customs data; the stored value grows on every get.
-                    _descripcionDetalles += _infoAduana.ToString();
+                    // The customs text follows the details on every read; it is not stored.
+                    return _descripcionDetalles + _infoAduana.ToString();
                 }
 
                 return _descripcionDetalles; 
@@ -261,25 +260,21 @@ namespace CFD
                     }
                 }
 
-                if (node.HasChildNodes)
+                // Every child element is examined, so a line item keeps both its customs data
+                // and its local taxes.
+                foreach (XmlNode Hijo in node.ChildNodes)
                 {
-                    // Only the first child element is examined. A line item with both customs data
-                    // and local taxes keeps only whichever comes first.
-                    XmlNode Hijo = node.ChildNodes[0];
-
                     if (Hijo.LocalName == "InformacionAduanera")
                     {
-                        // Assigns the customs data to this instance's own property before copying
-                        // it to the new line item. Every customs-bearing item in the document
-                        // therefore overwrites the caller's InfoAduana.
-                        InfoAduana = new InformacionAduanera();
-                        InfoAduana.Numero = Hijo.Attributes["numero"].Value;
+                        // The customs data belongs to the new line item only.
+                        InformacionAduanera infoAduana = new InformacionAduanera();
+                        infoAduana.Numero = Hijo.Attributes["numero"].Value;
                         // Convert.ToDateTime parses with the current culture. A missing numero,
                         // fecha or aduana attribute throws NullReferenceException.
-                        InfoAduana.Fecha = Convert.ToDateTime(Hijo.Attributes["fecha"].Value);
-                        InfoAduana.Aduana = Hijo.Attributes["aduana"].Value;
+                        infoAduana.Fecha = Convert.ToDateTime(Hijo.Attributes["fecha"].Value);
+                        infoAduana.Aduana = Hijo.Attributes["aduana"].Value;
 
-                        concepto.InfoAduana = InfoAduana;
+                        concepto.InfoAduana = infoAduana;
                     }
                     else if (Hijo.Name == "ImpuestosLocales")
                     {
@@ -407,18 +402,17 @@ namespace CFD
 
                 if (dt.Rows.Count > 0)
                 {
-                    // Only the first IEDU row is used. The object is also stored on this instance,
-                    // so the caller keeps the last one loaded.
-                    _infoIedu = new ComplementoIedu();
+                    // Only the first IEDU row is used, for this line item alone.
+                    ComplementoIedu infoIedu = new ComplementoIedu();
 
-                    _infoIedu.Version = dt.Rows[0]["Version"].ToString();
-                    _infoIedu.NombreAlumno = dt.Rows[0]["NombreAlumno"].ToString();
-                    _infoIedu.CURP = dt.Rows[0]["CURP"].ToString();
-                    _infoIedu.NivelEducativo = dt.Rows[0]["NivelEducativo"].ToString();
-                    _infoIedu.AutRVOE = dt.Rows[0]["autRVOE"].ToString();
-                    _infoIedu.RfcPago = dt.Rows[0]["rfcPago"].ToString();
+                    infoIedu.Version = dt.Rows[0]["Version"].ToString();
+                    infoIedu.NombreAlumno = dt.Rows[0]["NombreAlumno"].ToString();
+                    infoIedu.CURP = dt.Rows[0]["CURP"].ToString();
+                    infoIedu.NivelEducativo = dt.Rows[0]["NivelEducativo"].ToString();
+                    infoIedu.AutRVOE = dt.Rows[0]["autRVOE"].ToString();
+                    infoIedu.RfcPago = dt.Rows[0]["rfcPago"].ToString();
 
-                    concepto._infoIedu = _infoIedu;
+                    concepto._infoIedu = infoIedu;
                 }
 
                 parametros = new Hashtable();

@@ -100,8 +100,7 @@ namespace CFD
             // address or MailAddress throws.
             _from = new MailAddress(userName);
 
-            // Only this constructor forwards the send-completion event. With the parameterless
-            // constructor, SendComplete never fires.
+            // Both constructors forward the send-completion event.
             _mailer.SendComplete += new SendCompletedEventHandler(SendCompleted);
 
         }
@@ -115,6 +114,7 @@ namespace CFD
             _correosParaEnvio = new MailAddressCollection();
             _correosCCEnvio = new MailAddressCollection();
             _archivosAdjuntos = new List<Dictionary<string, object>>();
+            _mailer.SendComplete += new SendCompletedEventHandler(SendCompleted);
         }
 
         #endregion
@@ -260,15 +260,23 @@ namespace CFD
             _mail.Body = _mensaje;
             _mail.IsBodyHtml = true;
 
-            // After an async send, the attachment streams stay open here. Only the synchronous
-            // branch disposes them.
+            // After an async send, SendCompleted disposes the attachment streams. The synchronous
+            // branch keeps them aside, since Mailer.Send clears them from the message, and
+            // disposes them whether or not the send failed.
             if (async)
                 _mailer.SendAsync(_mail);
             else
             {
-                _mailer.Send(_mail);
-                foreach (Attachment attach in _mail.Attachments)
-                    attach.Dispose();
+                List<Attachment> adjuntos = _mail.Attachments.ToList();
+                try
+                {
+                    _mailer.Send(_mail);
+                }
+                finally
+                {
+                    foreach (Attachment attach in adjuntos)
+                        attach.Dispose();
+                }
             }
         }
 
@@ -291,6 +299,8 @@ namespace CFD
 
         private void SendCompleted(object sender, AsyncCompletedEventArgs e)
         {
+            foreach (Attachment attach in _mail.Attachments)
+                attach.Dispose();
             if (SendComplete != null) SendComplete(this, e);
         }
 

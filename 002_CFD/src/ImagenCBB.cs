@@ -115,11 +115,13 @@ namespace CFD
                 grafica.DrawImage(imagen, destino);
                 intentos++;
                 grafica.Flush();
+                grafica.Dispose();
 
             } while (intentos < MAXIMO_INTENTOS && !this.VerificarImagen(imagen));
 
             var ms = new MemoryStream();
             imagen.Save(ms, ImageFormat.Bmp);
+            imagen.Dispose();
             this.Imagen = ms.ToArray();
         }
 

@@ -51,8 +51,8 @@ namespace CFD
             LocalReport ReportePDF = new LocalReport();
             List<ReportParameter> parametros = new List<ReportParameter>();
 
-            // This is the same object the caller passed, so the formatting and tax-name changes
-            // below alter the caller's invoice; rendering it twice appends the suffixes twice.
+            // This is the same object the caller passed, so the formatting below alters the
+            // caller's invoice; the taxes are copied before their names get suffixes.
             Comprobante cfdiFactura = cfdi;
 
             // Formato para el Subtotal
@@ -120,7 +120,7 @@ namespace CFD
             
             if (cfdi.Impuestos != null && cfdi.Impuestos.ImpuestosCFD != null)
             {
-                foreach (Impuesto imp in cfdi.Impuestos.ImpuestosCFD)
+                foreach (Impuesto imp in cfdi.Impuestos.ImpuestosCFD.Select(i => new Impuesto { Tipo = i.Tipo, NombreImpuesto = i.NombreImpuesto, Tasa = i.Tasa, Importe = i.Importe }))
                 {
                     // Only taxes with a rate, plus all withholdings, are shown; a transferred tax
                     // with no rate is dropped.

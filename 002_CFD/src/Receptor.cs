@@ -202,11 +202,12 @@ namespace CFD
         }
 
         /// <summary>
-        /// Inserts a new row on every call and then reads back the new identity; db must already
-        /// exist, so the parameterless and DataTable constructors leave it null.
+        /// Inserts a new row on every call and then reads back the new identity; the parameterless
+        /// and DataTable constructors leave db to be made here.
         /// </summary>
         public void CrearReceptor()
         {
+            if (db == null) db = new Database();
             NameValueCollection nvar = new NameValueCollection();
             nvar.Add("CrBy", "0");
             nvar.Add("fkEmisorId", _emisorId.ToString());

@@ -89,6 +89,10 @@ namespace CFD
                     }
                 }
 
+                // A version with no schemas of its own, or none, cannot be checked.
+                if (strmXSD.Count == 0)
+                    throw new Exception("No hay esquemas para la versión " + strVersion + " del comprobante.");
+
                 foreach (TextReader t in strmXSD)
                 {
                     XmlReader s1 = XmlReader.Create(t);
@@ -181,7 +185,8 @@ namespace CFD
             {
                 char[] delimiterChars ={ '|' };
                 bool blnESello;
-                if (Convert.ToInt16(_cadenaOriginal.Split(delimiterChars)[5].Substring(0, 4)) < 2011)
+                // The year comes from the fecha attribute: the chain's fields shift when serie is absent.
+                if (Convert.ToInt16(xmlComprobante.GetElementsByTagName("Comprobante")[0].Attributes["fecha"].Value.Substring(0, 4)) < 2011)
                     blnESello = cer.VerificarSelloComprobante(_cadenaOriginal, _selloEmisor, CryptoSysPKI.HashAlgorithm.Md5);
                 else
                     blnESello = cer.VerificarSelloComprobante(_cadenaOriginal, _selloEmisor, CryptoSysPKI.HashAlgorithm.Sha1);

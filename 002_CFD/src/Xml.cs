@@ -78,10 +78,11 @@ namespace CFD
 		/// </summary>
 		public void GenerarArchivoXml(int intCFDId, String strNombreArchivo, String strAddenda)
 		{
-            var writer = new System.Xml.XmlTextWriter(strNombreArchivo, Encoding.UTF8);
-			writer.Formatting = System.Xml.Formatting.Indented;
-            writer.WriteRaw(GenerarXml(intCFDId));
-			writer.Close();
+            using (var writer = new System.Xml.XmlTextWriter(strNombreArchivo, Encoding.UTF8))
+            {
+			    writer.Formatting = System.Xml.Formatting.Indented;
+                writer.WriteRaw(GenerarXml(intCFDId));
+            }
 		}
 
         /// <summary>
@@ -396,14 +397,14 @@ namespace CFD
                         nodoRetenciones.AppendChild(nodoRetencion);
 					}
 
-					// This check sits inside the ISR try, so if the ISR conversion throws,
-					// Retenciones is not attached, even when earlier withholdings were added.
-					if (nodoRetenciones.ChildNodes.Count > 0)
-					{
-						nodoImpuestos.AppendChild(nodoRetenciones);
-					}
 				}
 				catch { }
+
+				// Attached once it holds any withholding, whether or not a source above failed.
+				if (nodoRetenciones.ChildNodes.Count > 0)
+				{
+					nodoImpuestos.AppendChild(nodoRetenciones);
+				}
 			}
 
 			// Traslados is attached whenever the transferred total is positive, even if no T-type
@@ -572,9 +573,9 @@ namespace CFD
 			{
 				strValor = strValor.TrimEnd();
 				strValor = strValor.TrimStart();
-				// ToString uses the current culture, so the decimal separator follows the
-				// machine's regional settings.
-				return	Convert.ToDouble(strValor).ToString("0.0000");
+				// The amount is read as the machine writes it, in its regional settings, and
+				// written with the point that XML numbers need.
+				return	Convert.ToDouble(strValor).ToString("0.0000", System.Globalization.CultureInfo.InvariantCulture);
 			}
 
 			return "";

@@ -20,16 +20,22 @@ namespace DorvaTec.Tools
 		{
 			Config cnf = new Config();
 			if (_connectionString == string.Empty) _connectionString = cnf.GetConnectionString (MainConnection);
+			_instanceConnectionString = _connectionString;
 		}
 
+		/// <summary>
+		/// Uses connectionString for this instance only; the shared ConnectionString is left as it is.
+		/// </summary>
 		public Database(string connectionString)
 		{
-			_connectionString = connectionString;
+			_instanceConnectionString = connectionString;
 		}
 
         private static string MainConnection = "main";
 
         private static string _connectionString = string.Empty;
+
+		private string _instanceConnectionString;
 
 		public static string ConnectionString
 		{
@@ -66,7 +72,10 @@ namespace DorvaTec.Tools
 		public DataTable CommonGetTable (SqlCommand command, bool IsForUpdate)
 		{
 			DataTable table = new DataTable();
-			command.Connection = new SqlConnection (_connectionString);
+			// Inside a transaction the command runs on the transaction's connection, which Commit
+			// or RollBack closes.
+			command.Connection = _sqlTransaction != null ? _sqlConnection : new SqlConnection (_instanceConnectionString);
+			command.Transaction = _sqlTransaction;
 
 			if (IsForUpdate)
 			{
@@ -76,6 +85,11 @@ namespace DorvaTec.Tools
                 
 				if (_sqlTransaction != null)
 				{
+					// The builder makes its commands only when asked; they are asked for here so
+					// that they join the transaction.
+					_adapter.UpdateCommand = cmdBuilder.GetUpdateCommand();
+					_adapter.InsertCommand = cmdBuilder.GetInsertCommand();
+					_adapter.DeleteCommand = cmdBuilder.GetDeleteCommand();
 					_adapter.UpdateCommand.Transaction = _sqlTransaction;
 					_adapter.SelectCommand.Transaction = _sqlTransaction;
 					_adapter.InsertCommand.Transaction = _sqlTransaction;
@@ -102,7 +116,7 @@ namespace DorvaTec.Tools
 				}
 				finally
 				{
-					if (command.Connection.State == ConnectionState.Open) command.Connection.Close();
+					if (_sqlTransaction == null && command.Connection.State == ConnectionState.Open) command.Connection.Close();
 				}
 			}
 			else
@@ -124,7 +138,7 @@ namespace DorvaTec.Tools
 				}
 				finally
 				{
-					if (command.Connection.State == ConnectionState.Open) command.Connection.Close();
+					if (_sqlTransaction == null && command.Connection.State == ConnectionState.Open) command.Connection.Close();
 				}
 			}
 
@@ -136,7 +150,7 @@ namespace DorvaTec.Tools
 			DataSet dataSet = new DataSet();
 
 			SqlCommand command = new SqlCommand (query);
-			command.Connection = new SqlConnection (_connectionString);
+			command.Connection = new SqlConnection (_instanceConnectionString);
 
 			if (IsForUpdate)
 			{
@@ -191,6 +205,7 @@ namespace DorvaTec.Tools
 		{
 			int lastIdentity = 0;
 			SqlCommand scopeCommand = new SqlCommand ("SELECT @@IDENTITY", args.Command.Connection);
+			scopeCommand.Transaction = args.Command.Transaction;
 
 			if (args.StatementType == StatementType.Insert) 
 			{
@@ -264,7 +279,7 @@ namespace DorvaTec.Tools
 			DataTable table = new DataTable();
 
             SqlCommand cmd = new SqlCommand(); 
-			cmd.Connection = new SqlConnection(_connectionString); 
+			cmd.Connection = new SqlConnection(_instanceConnectionString); 
             
 			string pk = string.Empty;
 			DataRow row;
@@ -420,7 +435,7 @@ namespace DorvaTec.Tools
 		{
 			try
 			{
-				_sqlConnection = new SqlConnection (_connectionString);
+				_sqlConnection = new SqlConnection (_instanceConnectionString);
 				_sqlConnection.Open();
 				_sqlTransaction = _sqlConnection.BeginTransaction();
 			}
@@ -485,8 +500,9 @@ namespace DorvaTec.Tools
 		}
 		public DataTable GetProcedure (string ProcedureName, Hashtable arguments)
 		{
-			_sqlConnection=new SqlConnection(_connectionString);
-			SqlCommand myCommand=new SqlCommand (ProcedureName,_sqlConnection); 
+			// A connection of its own, so that an open transaction keeps its connection.
+			SqlConnection conexion = new SqlConnection(_instanceConnectionString);
+			SqlCommand myCommand=new SqlCommand (ProcedureName, conexion); 
 			DataSet dSet = new  DataSet (); 
 
 			myCommand.CommandType = CommandType.StoredProcedure;
@@ -506,7 +522,7 @@ namespace DorvaTec.Tools
 				throw new DotNetException(e.Message);
 			}
 
-			_sqlConnection.Close();
+			conexion.Close();
 			return dSet.Tables[0];
 
 		}
@@ -526,8 +542,8 @@ namespace DorvaTec.Tools
 		/// </param>
 		public int ExecuteProcedure (string ProcedureName, Hashtable arguments)
 		{
-			_sqlConnection = new SqlConnection(_connectionString);
-			SqlCommand cmd = new SqlCommand(ProcedureName, _sqlConnection);
+			SqlConnection conexion = new SqlConnection(_instanceConnectionString);
+			SqlCommand cmd = new SqlCommand(ProcedureName, conexion);
 
 			cmd.CommandType = CommandType.StoredProcedure;
 
@@ -538,9 +554,9 @@ namespace DorvaTec.Tools
 			}
 			try
 			{
-				if (_sqlConnection.State != ConnectionState.Open)
+				if (conexion.State != ConnectionState.Open)
  				{
-					_sqlConnection.Open();
+					conexion.Open();
 				}
 				try
 				{
@@ -552,7 +568,7 @@ namespace DorvaTec.Tools
 				}
 				finally
 				{
-					_sqlConnection.Close();
+					conexion.Close();
 				}
 			}
 			catch (Exception e) 
@@ -590,6 +606,10 @@ namespace DorvaTec.Tools
 							{
 								hour += 12;
 							}
+						}
+						else if (NotNull(mt.Groups[7].Value) == "a.m." && hour == 12)
+						{
+							hour = 0;
 						}
 						if (hour >= 24) 
 						{
@@ -640,6 +660,10 @@ namespace DorvaTec.Tools
 							{
 								hour += 12;
 							}
+						}
+						else if (NotNull(mt.Groups[7].Value) == "a.m." && hour == 12)
+						{
+							hour = 0;
 						}
 						if (hour >= 24) 
 						{
@@ -717,15 +741,15 @@ namespace DorvaTec.Tools
         /// </remarks>
 		public void BulkCopyUpdate (DataTable table, string tableName)
 		{
-            _sqlConnection = new SqlConnection(_connectionString);
+            SqlConnection conexion = new SqlConnection(_instanceConnectionString);
 			
             try 
 			{
-				if (_sqlConnection.State != ConnectionState.Open)
+				if (conexion.State != ConnectionState.Open)
 				{
-					_sqlConnection.Open();
+					conexion.Open();
 				}
-				using (SqlBulkCopy copy = new SqlBulkCopy (_sqlConnection))
+				using (SqlBulkCopy copy = new SqlBulkCopy (conexion))
 				{
 					copy.DestinationTableName = tableName;
 					copy.WriteToServer (table);
@@ -733,7 +757,7 @@ namespace DorvaTec.Tools
 			}
 			finally 
 			{
-				_sqlConnection.Close();
+				conexion.Close();
 			}
 		}
 
@@ -775,9 +799,9 @@ namespace DorvaTec.Tools
 				}
 				InputStream.Close();
 
-				_sqlConnection = new SqlConnection(_connectionString);
-				_sqlConnection.Open();
-				using (SqlBulkCopy copy = new SqlBulkCopy (_sqlConnection))
+				SqlConnection conexion = new SqlConnection(_instanceConnectionString);
+				conexion.Open();
+				using (SqlBulkCopy copy = new SqlBulkCopy (conexion))
 				{
 					copy.DestinationTableName = tabla;
 					copy.SqlRowsCopied+= new SqlRowsCopiedEventHandler(OnSqlRowsCopied); 
@@ -792,10 +816,12 @@ namespace DorvaTec.Tools
 					catch(Exception ex)
 					{
 						Console.WriteLine(ex.Message); 
+						conexion.Close();
+						throw new DotNetException(ex.Message);
 					}                    
                     
 				}
-				_sqlConnection.Close();
+				conexion.Close();
                 
 			}
 		}

@@ -861,7 +861,7 @@ namespace DorvaTec.Tools
                     break;
                 case ValidTypeEnum.Hora:
                     // The hour runs from 1 to 23 and the minutes from 00 to 59.
-                    p = "^([1-9]|1[0-9]|2[0-3]):([0-5][0-9])";
+                    p = "^([1-9]|1[0-9]|2[0-3]):([0-5][0-9])$";
                     break;
                 case ValidTypeEnum.DiaSemana:
                     // Days are numbered 1 to 7, written as a range or a list. For example "1-5"

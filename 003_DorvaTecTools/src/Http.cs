@@ -18,17 +18,17 @@ namespace DorvaTec.Tools
             try
             {
                 HttpWebRequest request = (HttpWebRequest)WebRequest.Create(url);
-                HttpWebResponse response = (HttpWebResponse)request.GetResponse();
-                
-                if (response != null)
-                    {
-                    string file = Path.GetFileName(url);
-                    FileStream fs = File.Create(Path.Combine(path, file));
-                    Stream reader = response.GetResponseStream();
-                    reader.CopyTo(fs);
-                    reader.Close();
-                    fs.Close();
-                    }
+                // The file and the response are closed even when the copy fails.
+                using (HttpWebResponse response = (HttpWebResponse)request.GetResponse())
+                {
+                    if (response != null)
+                        {
+                        string file = Path.GetFileName(url);
+                        using (FileStream fs = File.Create(Path.Combine(path, file)))
+                        using (Stream reader = response.GetResponseStream())
+                            reader.CopyTo(fs);
+                        }
+                }
                 
                 error = null;
             }

@@ -64,9 +64,8 @@ namespace DorvaTec.Tools {
             this._smtpPort = port;
             this._smtpUserName = userName;
             this._smtpPassword = password;
-            // This constructor never calls InitializeClient, so SendComplete is not wired to the
-            // client and is never raised for mail sent through this instance.
             this._client = new SmtpClient(smtpServer, port);
+            this._client.SendCompleted += this._client_SendCompleted;
             var Credentials = new NetworkCredential(userName, password);
             this._client.Credentials = Credentials;
             this._client.Port = port;
@@ -80,13 +79,12 @@ namespace DorvaTec.Tools {
             try {
                 this._client = new SmtpClient(this._smtpServer, this._smtpPort);
 
-                // Credentials and the completion handler are attached only when both user name and
-                // password are non-empty. An anonymous client therefore never forwards
-                // SendCompleted to SendComplete.
+                // Credentials are attached only when both user name and password are non-empty;
+                // the completion handler always is.
+                this._client.SendCompleted += this._client_SendCompleted;
                 if (this._smtpUserName != String.Empty && this._smtpPassword != String.Empty) {
                     var Credentials = new NetworkCredential(this._smtpUserName, this._smtpPassword);
                     this._client.Credentials = Credentials;
-                    this._client.SendCompleted += this._client_SendCompleted;
                 }
             } catch (DotNetException E) {
                 Trace.WriteLine(E.Message);
@@ -136,9 +134,9 @@ namespace DorvaTec.Tools {
                 msg.Subject = Subject;
                 msg.Body = Body;
 
-                // The temporary Mailer goes out of scope while the send is still pending. Its
-                // SendComplete has no subscribers, so the caller gets no completion notice.
+                // The temporary Mailer's completion is passed on to this instance's SendComplete.
                 var smtp = new Mailer(EmailUser, PassUser);
+                smtp.SendComplete += this._client_SendCompleted;
                 smtp.SendAsync(msg);
             } catch (Exception E) {
                 System.Diagnostics.Trace.WriteLine(E.Message);

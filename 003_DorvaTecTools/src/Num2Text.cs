@@ -20,10 +20,10 @@ namespace DorvaTec.Tools {
         private readonly String[] aT1 = { "TEN", "ELEVEN", "TWELVE", "THIRTEEN", "FOURTEEN", "FIFTEEN", "SIXTEEN", "SEVENTEEN", "EIGHTEEN", "NINETEEN" };
         private readonly String[] aT2 = { "TWENTY", "THIRTY", "FORTY", "FIFTY", "SIXTY", "SEVENTY", "EIGHTY", "NINETY" };
         /// <summary>
-        /// Scale words are indexed by group count starting at 1, so index 2 is thousands. Slots
-        /// past 5 are empty, and Int64 needs at most 7 groups.
+        /// Scale words are indexed by group count starting at 1, so index 2 is thousands. Int64
+        /// needs at most 7 groups.
         /// </summary>
-        private readonly String[] aT3 = { "", "", " THOUSAND ", " MILLION ", " BILLION ", " TRILLION ", "", "", "", "" };
+        private readonly String[] aT3 = { "", "", " THOUSAND ", " MILLION ", " BILLION ", " TRILLION ", " QUADRILLION ", " QUINTILLION ", "", "" };
         private readonly String[] bT0 = { "UN", "DOS", "TRES", "CUATRO", "CINCO", "SEIS", "SIETE", "OCHO", "NUEVE" };
         private readonly String[] bT1 = { "DIEZ", "ONCE", "DOCE", "TRECE", "CATORCE", "QUINCE", "DIECISEIS", "DIECISIETE", "DIECIOCHO", "DIECINUEVE" };
         private readonly String[] bT2 = { "VEINTI", "TREINTA", "CUARENTA", "CINCUENTA", "SESENTA", "SETENTA", "OCHENTA", "NOVENTA" };
@@ -32,7 +32,7 @@ namespace DorvaTec.Tools {
         /// MILLONES". Groups 3 and 5 are always plural, which MonedaAPalabras partly corrects
         /// afterward.
         /// </summary>
-        private readonly String[] bT3 = { "", "", " MIL ", " MILLONES ", " MIL ", " BILLON(ES) ", " MIL ", "", "", "" };
+        private readonly String[] bT3 = { "", "", " MIL ", " MILLONES ", " MIL ", " BILLON(ES) ", " MIL ", " TRILLON(ES) ", "", "" };
         /// <summary>
         /// These hold state between calls, so one instance shared across threads can mix results.
         /// </summary>
@@ -84,14 +84,14 @@ namespace DorvaTec.Tools {
             var cPunto = Convert.ToChar(this.PuntoDecimal);
             var cComa = Convert.ToChar(this.SeparadorMiles);
 
-            // An empty string throws on the first index, because the loop body runs before any
-            // length check.
+            // An empty string is no number.
+            if (Number.Length == 0) return false;
             do {
                 if (Number[iCuantos] == cPunto) {
-                    // A second decimal point sets bGood false but does not stop the loop. The next
-                    // digit sets it true again, so "1.2.3" is accepted.
+                    // A second decimal point rejects the number, so "1.2.3" is refused.
                     if (bPunto) {
                         bGood = false;
+                        break;
                     } else {
                         bPunto = true;
                         iCuantos = iCuantos + 1;
@@ -349,12 +349,12 @@ namespace DorvaTec.Tools {
                 this.strParteEntera = "NO";
             }
 
-            // The cents are copied as written after the point, not rounded or padded, so "5.5"
-            // gives "5/100".
+            // The cents are copied as written after the point, not rounded, and padded to two
+            // digits, so "5.5" gives "50/100".
             i = Numero.IndexOf(this.PuntoDecimal);
 
             if (i >= 0)
-                this.strParteReal = Numero.Substring(i + 1, Numero.Length - i - 1);
+                this.strParteReal = Numero.Substring(i + 1, Numero.Length - i - 1).PadRight(2, '0');
             else
                 this.strParteReal = "00";
 
@@ -386,7 +386,7 @@ namespace DorvaTec.Tools {
             i = Number.IndexOf(this.PuntoDecimal);
 
             if (i >= 0)
-                this.strParteReal = Number.Substring(i + 1, Number.Length - i - 1);
+                this.strParteReal = Number.Substring(i + 1, Number.Length - i - 1).PadRight(2, '0');
             else
                 this.strParteReal = "00";
 
@@ -411,10 +411,13 @@ namespace DorvaTec.Tools {
                 i = Numero.IndexOf(this.strPuntoDecimal);
 
                 if (i >= 0) {
-                    // The fractional digits are read as an integer, so "1.05" and "1.5" give CINCO
-                    // in both cases.
+                    // The fractional digits are read as an integer after their leading zeros, which
+                    // are spoken: "1.05" gives CERO CINCO and "1.5" CINCO. No digits read as zero.
+                    string fraccion = Numero.Substring(i + 1, Numero.Length - i - 1);
                     this.strParteEntera = this.aPalabras(Convert.ToInt64(Numero.Substring(0, i)));
-                    this.strParteReal = this.aPalabras(Convert.ToInt64(Numero.Substring(i + 1, Numero.Length - i - 1)));
+                    this.strParteReal = this.aPalabras(Convert.ToInt64("0" + fraccion));
+                    if (fraccion.TrimStart('0').Length > 0)
+                        this.strParteReal = fraccion.Substring(0, fraccion.Length - fraccion.TrimStart('0').Length).Replace("0", "CERO ") + this.strParteReal;
                 } else
                     this.strParteEntera = this.aPalabras(Convert.ToInt64(Numero));
             }
@@ -440,8 +443,11 @@ namespace DorvaTec.Tools {
                 i = Number.IndexOf(this.strPuntoDecimal);
 
                 if (i >= 0) {
+                    string fraction = Number.Substring(i + 1, Number.Length - i - 1);
                     this.strParteEntera = this.ToWords(Convert.ToInt64(Number.Substring(0, i)));
-                    this.strParteReal = this.ToWords(Convert.ToInt64(Number.Substring(i + 1, Number.Length - i - 1)));
+                    this.strParteReal = this.ToWords(Convert.ToInt64("0" + fraction));
+                    if (fraction.TrimStart('0').Length > 0)
+                        this.strParteReal = fraction.Substring(0, fraction.Length - fraction.TrimStart('0').Length).Replace("0", "ZERO ") + this.strParteReal;
                 } else
                     this.strParteEntera = this.ToWords(Convert.ToInt64(Number));
             }

@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Security.Cryptography;
 using System.Text;
+using System.Text.RegularExpressions;
 using CFD;
 using Xunit;
 
@@ -49,6 +50,31 @@ namespace CFD.Tests
             Assert.Equal(TipoCFD.EGRESO, cfdi.TipoDeComprobante);
             Assert.Equal("9a8b7c6d-5e4f-4a3b-8c2d-1e0f9a8b7c6d", cfdi.TimbreFiscal.UUID);
             Assert.Equal(new DateTime(2014, 3, 15, 9, 31, 5), cfdi.TimbreFiscal.fechaTimbrado);
+            Assert.Equal("80.00", cfdi.TotalImpuestosTrasladados);
+            Impuesto traslado = Assert.Single(cfdi.Impuestos.ImpuestosCFD);
+            Assert.Equal("IVA 16.00 80.00", traslado.NombreImpuesto + " " + traslado.Tasa + " " + traslado.Importe);
+
+            var retenido = new Comprobante { ConceptosComprobante = new ConceptoComprobante[0] };
+            retenido.ObtenerDatosComprobanteXML(Regex.Replace(Dato("cfdi32_timbrado.xml"), "<cfdi:Complemento>.*</cfdi:Complemento>", "", RegexOptions.Singleline).Replace("<cfdi:Traslados>",
+                "<cfdi:Retenciones><cfdi:Retencion impuesto=\"ISR\" importe=\"50.00\" /><cfdi:Retencion impuesto=\"IVA\" importe=\"53.33\" /></cfdi:Retenciones><cfdi:Traslados>"));
+            Assert.True(retenido.CrearCadenaOriginalOld());
+            Assert.Contains("|ISR|50.00|IVA|53.33|", retenido.CadenaOriginal);
+        }
+
+        [Fact]
+        public void ConceptoConAduanaEImpuestosLocales()
+        {
+            string xml = "<Comprobante xmlns='http://www.facturadorelectronico.com/xsd/3-2'><Conceptos>" +
+                "<Concepto cantidad='1' descripcion='Motor' importe='1000' descripcionDetalles='Importado. '><InformacionAduanera numero='A-1' fecha='2012-05-10' aduana='Veracruz'/>" +
+                "<ImpuestosLocales><ImpuestoLocalTrasladado nombre='ISH' Tasa='3'/></ImpuestosLocales></Concepto></Conceptos></Comprobante>";
+
+            ConceptoComprobante concepto = Assert.Single(new ConceptoComprobante().ObtenerDatosConceptosXML(xml));
+
+            Assert.Equal("A-1", concepto.InfoAduana.Numero);
+            Assert.Equal("ISH", Assert.Single(concepto.ImpLocal.ImpuestosCFD).NombreImpuesto);
+            string detalles = concepto.DescripcionDetalles;
+            Assert.StartsWith("Importado. Aduana: Veracruz", detalles);
+            Assert.Equal(detalles, concepto.DescripcionDetalles);
         }
 
         private static Comprobante Factura(string llavePrivada)
@@ -95,6 +121,28 @@ namespace CFD.Tests
                 cfdi.SellarComprobanteHSM("127.0.0.1", 30, "sellador", "secreto");
                 Assert.Equal(sello, cfdi.SelloDigital);
                 Assert.Throws<UnauthorizedAccessException>(() => cfdi.SellarComprobanteHSM("127.0.0.1", 30, "sellador", "otra"));
+            }
+        }
+
+        [Fact]
+        public void XmlConComaDecimalEnLaConfiguracionRegional()
+        {
+            var cultura = System.Globalization.CultureInfo.CurrentCulture;
+            System.Globalization.CultureInfo.CurrentCulture = new System.Globalization.CultureInfo("es-ES");
+            try
+            {
+                Comprobante cfdi = Factura("");
+                cfdi.Subtotal = "1000,00";
+                cfdi.Total = "1160,00";
+
+                string xml = new Xml().GenerarXml(cfdi);
+
+                Assert.Contains("subTotal=\"1000.0000\"", xml);
+                Assert.Contains("total=\"1160.0000\"", xml);
+            }
+            finally
+            {
+                System.Globalization.CultureInfo.CurrentCulture = cultura;
             }
         }
 

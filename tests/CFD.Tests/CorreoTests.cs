@@ -28,6 +28,9 @@ namespace CFD.Tests
                 correo.Asunto = "Factura A-15";
                 correo.Mensaje = "Estimado Cliente Uno SA";
 
+                var enviado = new ManualResetEventSlim();
+                correo.SendComplete += (s, e) => enviado.Set();
+
                 correo.EnviarMail(true);
 
                 string recibido = null;
@@ -41,6 +44,8 @@ namespace CFD.Tests
                 Assert.Contains(Convert.ToBase64String(Encoding.ASCII.GetBytes("%PDF-1.4 factura")), recibido);
                 Assert.Contains("content-type: application/octet-stream; name=A-15.pdf", recibido, StringComparison.OrdinalIgnoreCase);
                 Assert.DoesNotContain("falta.png", recibido);
+                Assert.True(enviado.Wait(10000));
+                using (new FileStream(Path.Combine(carpeta, "A-15.pdf"), FileMode.Open, FileAccess.Read, FileShare.None)) { }
             }
         }
     }

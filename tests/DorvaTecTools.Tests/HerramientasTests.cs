@@ -23,6 +23,9 @@ namespace DorvaTecTools.Tests
             Assert.Equal("NO Pesos 50/100 ", num.MonedaAPalabras("0.50", "Pesos"));
             Assert.Equal("ONE HUNDRED TWENTY 05/100 EE.UU.", num.CurrencyToWords("120.05"));
             Assert.Equal("VEINTIUN", num.EnteroAPalabras("21"));
+            Assert.Equal("DOCE Pesos 50/100 ", num.MonedaAPalabras("12.5", "Pesos"));
+            Assert.Equal("UN PUNTO CERO CINCO", num.RealAPalabras("1.05"));
+            Assert.Equal("UN PUNTO CINCO", num.RealAPalabras("1.5"));
         }
 
         private static MailMessage Mensaje(string asunto)
@@ -37,12 +40,18 @@ namespace DorvaTecTools.Tests
         {
             using (var smtp = new ServidorSmtp())
             {
-                new Mailer("127.0.0.1", (ushort)smtp.Puerto, "usuario", "clave", false).Send(Mensaje("Factura A-1"));
+                var mailer = new Mailer("127.0.0.1", (ushort)smtp.Puerto, "usuario", "clave", false);
+                mailer.Send(Mensaje("Factura A-1"));
 
                 string recibido = Assert.Single(smtp.Mensajes());
                 Assert.Contains("Subject: Factura A-1", recibido);
                 Assert.Contains("factura.xml", recibido);
                 Assert.Contains(Convert.ToBase64String(Encoding.UTF8.GetBytes("<Comprobante/>")), recibido);
+
+                var enviado = new System.Threading.ManualResetEventSlim();
+                mailer.SendComplete += (s, e) => enviado.Set();
+                mailer.SendAsync(Mensaje("Factura A-5"));
+                Assert.True(enviado.Wait(10000));
             }
         }
 
@@ -55,6 +64,14 @@ namespace DorvaTecTools.Tests
                 new Mailer().Send(Mensaje("Factura A-2"));
 
                 Assert.Contains("Subject: Factura A-2", Assert.Single(smtp.Mensajes()));
+
+                // Without credentials, and through SendMailAsync, the caller still hears of the end.
+                var avisos = new System.Threading.CountdownEvent(2);
+                var anonimo = new Mailer("", "");
+                anonimo.SendComplete += (s, e) => avisos.Signal();
+                anonimo.SendAsync(Mensaje("Factura A-3"));
+                anonimo.SendMailAsync("emisor@example.com", "Factura A-4", "cliente@example.com", "Su factura", "usuario", "clave");
+                Assert.True(avisos.Wait(10000));
             }
             Assert.Null(new Config().Get("NoExiste"));
         }

@@ -59,6 +59,9 @@ namespace DorvaTecTools.Tests
             Assert.True(Validation.IsValid(Tipo.Money, importe));
             Assert.Equal(1234567.5m, Database.CleanMoney(importe));
             Assert.Equal(new DateTime(2012, 5, 10), Database.CreateDate(Format.Fecha(fecha)));
+            Assert.Equal(new DateTime(2012, 5, 10, 0, 30, 0), Database.CreateDate("10/05/2012 12:30:00 a.m."));
+            Assert.Equal("2012-05-10 0:30:00", Database.CreateISODate("10/05/2012 12:30:00 a.m."));
+            Assert.Equal(new DateTime(2012, 5, 10, 12, 30, 0), Database.CreateDate("10/05/2012 12:30:00 p.m."));
         }
 
         [Fact]

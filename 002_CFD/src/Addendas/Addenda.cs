@@ -141,9 +141,9 @@ namespace CFD.Addendas{
             // binding.
             String nuevoXML = addendaADO.OuterXml.Replace("xmlns:cfdi=\"" + _NameSpace + "\"", "");
             doc.LoadXml(nuevoXML.Replace("xmlns=\"\"",""));
-            // Re-parsing through doc and assigning InnerXml replaces the children with the cleaned
-            // markup; this must run after all AppendChild calls.
-            addendaADO.InnerXml = doc.InnerXml;
+            // Re-parsing through doc and assigning the reparsed root's InnerXml replaces the
+            // children with the cleaned markup; this must run after all AppendChild calls.
+            addendaADO.InnerXml = doc.DocumentElement.InnerXml;
 
             _nodoAddenda = addendaADO;
         }

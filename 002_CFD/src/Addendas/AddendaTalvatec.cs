@@ -77,67 +77,64 @@ namespace CFD.Addendas
             // Child order is fixed by the append order below, so keep it when adding or moving
             // fields.
             System.Xml.XmlElement noVersAdd = doc.CreateElement("noVersAdd");
-            // InnerXml parses the value as markup, so a value holding '<' or '&' either throws or
-            // becomes nested nodes instead of text.
-            noVersAdd.InnerXml = _versionAddenda.ToString();
+            // Each value is set as text, so '<' or '&' in it is escaped, not read as markup.
+            noVersAdd.InnerText = _versionAddenda.ToString();
             NodoFactura.AppendChild(noVersAdd);
 
             System.Xml.XmlElement claseDoc = doc.CreateElement("claseDoc");
-            claseDoc.InnerXml = _claseDocumento.ToString();
+            claseDoc.InnerText = _claseDocumento.ToString();
             NodoFactura.AppendChild(claseDoc);
 
             System.Xml.XmlElement NodoSociedad = doc.CreateElement("noSociedad");
-            NodoSociedad.InnerXml = _noSociedad.ToString();
+            NodoSociedad.InnerText = _noSociedad.ToString();
             NodoFactura.AppendChild(NodoSociedad);
 
             System.Xml.XmlElement NodoProveedor = doc.CreateElement("noProveedor");
-            NodoProveedor.InnerXml = _noProveedor.ToString();
+            NodoProveedor.InnerText = _noProveedor.ToString();
             NodoFactura.AppendChild(NodoProveedor);
 
             System.Xml.XmlElement NodoPedido = doc.CreateElement("noPedido");
-            NodoPedido.InnerXml = _noPedido.ToString();
+            NodoPedido.InnerText = _noPedido.ToString();
             NodoFactura.AppendChild(NodoPedido);
 
             System.Xml.XmlElement NodoMoneda = doc.CreateElement("moneda");
-            NodoMoneda.InnerXml = _tipoMoneda.ToString();
+            NodoMoneda.InnerText = _tipoMoneda.ToString();
             NodoFactura.AppendChild(NodoMoneda);
 
             System.Xml.XmlElement NodoEntrada = doc.CreateElement("noEntrada");
-            NodoEntrada.InnerXml = _noEntradaSAP.ToString();
+            NodoEntrada.InnerText = _noEntradaSAP.ToString();
             NodoFactura.AppendChild(NodoEntrada);
 
             System.Xml.XmlElement NodoRemision = doc.CreateElement("noRemision");
-            NodoRemision.InnerXml = _noRemision.ToString();
+            NodoRemision.InnerText = _noRemision.ToString();
             NodoFactura.AppendChild(NodoRemision);
 
             System.Xml.XmlElement NodoSocio = doc.CreateElement("noSocio");
-            NodoSocio.InnerXml = _noSocioSAP.ToString();
+            NodoSocio.InnerText = _noSocioSAP.ToString();
             NodoFactura.AppendChild(NodoSocio);
 
             System.Xml.XmlElement NodoCentroCostos = doc.CreateElement("centroCostos");
-            NodoCentroCostos.InnerXml = _centroSAP.ToString();
+            NodoCentroCostos.InnerText = _centroSAP.ToString();
             NodoFactura.AppendChild(NodoCentroCostos);
 
             System.Xml.XmlElement NodoIniLiquidacion = doc.CreateElement("iniPerLiq");
-            NodoIniLiquidacion.InnerXml = _iniLiquidacion.ToString();
+            NodoIniLiquidacion.InnerText = _iniLiquidacion.ToString();
             NodoFactura.AppendChild(NodoIniLiquidacion);
 
             System.Xml.XmlElement NodoFinLiquidacion = doc.CreateElement("finPerLiq");
-            NodoFinLiquidacion.InnerXml = _finLiquidacion.ToString();
+            NodoFinLiquidacion.InnerText = _finLiquidacion.ToString();
             NodoFactura.AppendChild(NodoFinLiquidacion);
 
             System.Xml.XmlElement NodoRetencion1 = doc.CreateElement("retencion1");
-            NodoRetencion1.InnerXml = _retencion1.ToString();
+            NodoRetencion1.InnerText = _retencion1.ToString();
             NodoFactura.AppendChild(NodoRetencion1);
 
             System.Xml.XmlElement NodoRetencion2 = doc.CreateElement("retencion2");
-            NodoRetencion2.InnerXml = _retencion2.ToString();
+            NodoRetencion2.InnerText = _retencion2.ToString();
             NodoFactura.AppendChild(NodoRetencion2);
 
             System.Xml.XmlElement NodoCorreo = doc.CreateElement("email");
-            // An email with '&' in it would fail here for the same reason, because InnerXml is
-            // parsed as markup.
-            NodoCorreo.InnerXml = _correo.ToString();
+            NodoCorreo.InnerText = _correo.ToString();
             NodoFactura.AppendChild(NodoCorreo);
 
 

@@ -287,11 +287,11 @@ Public Class ServicioWindowsERP
                     Trace.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") & " XML Cargado en objeto comprobante")
                     ' For other versions the same original-name option applies. Otherwise the name
                     ' comes from the parsed Comprobante, and noComprobanteField is passed only
-                    ' when it is not empty.
+                    ' when the reply has an addenda and it is not empty.
                     If _configuracion.RespetarNombreOrigen Then
                         nombreArchivo = Path.GetFileNameWithoutExtension(archivo.NombreArchivo)
                     Else
-                        If (String.IsNullOrEmpty(resultado.addenda.noComprobanteField)) Then
+                        If (resultado.addenda Is Nothing OrElse String.IsNullOrEmpty(resultado.addenda.noComprobanteField)) Then
                             nombreArchivo = _configuracion.ObtenerNombreArchivoProcesado(cfd_respuesta, Nothing)
                         Else
                             nombreArchivo = _configuracion.ObtenerNombreArchivoProcesado(cfd_respuesta, resultado.addenda.noComprobanteField)
@@ -459,9 +459,14 @@ Public Class ServicioWindowsERP
                                 Environment.NewLine & ex.Message)
         Finally
             archivo = Nothing
-            ' If the constructor or Open threw, cliente is still Nothing and Close is skipped.
+            ' If the constructor or Open threw, cliente is still Nothing and Close is skipped. A
+            ' faulted client, as a timeout leaves it, can only be aborted: Close would throw.
             If Not cliente Is Nothing Then
-                cliente.Close()
+                If cliente.State = ServiceModel.CommunicationState.Faulted Then
+                    cliente.Abort()
+                Else
+                    cliente.Close()
+                End If
             End If
 
         End Try
@@ -587,14 +592,17 @@ Public Class ServicioWindowsERP
             AddHandler _controlador.Error, AddressOf NotificarArchivoBloqueado
             AddHandler _controladorCancelacion.ArchivoLiberado, AddressOf EnviarArchivoCancelacion
             AddHandler _controladorCancelacion.Error, AddressOf NotificarArchivoBloqueado
-            AddHandler _controladorPDF.ArchivoLiberado, AddressOf EnviarArchivoPDF
-            AddHandler _controladorPDF.Error, AddressOf NotificarArchivoBloqueado
+            ' Without a PDF folder there is no PDF monitor to wire or start.
+            If _controladorPDF IsNot Nothing Then
+                AddHandler _controladorPDF.ArchivoLiberado, AddressOf EnviarArchivoPDF
+                AddHandler _controladorPDF.Error, AddressOf NotificarArchivoBloqueado
+            End If
             AddHandler _controladorConsulta.ArchivoLiberado, AddressOf ConsultaEstatus
             AddHandler _controladorConsulta.Error, AddressOf NotificarArchivoBloqueado
 
             _controlador.IniciarMonitoreo()
             _controladorCancelacion.IniciarMonitoreo()
-            _controladorPDF.IniciarMonitoreo()
+            If _controladorPDF IsNot Nothing Then _controladorPDF.IniciarMonitoreo()
             _controladorConsulta.IniciarMonitoreo()
         Catch ex As ConectorException
             GenerarBitacora(ex)
@@ -980,11 +988,12 @@ Public Class ServicioWindowsERP
     Private Sub DownloadFile(ByVal url As String, ByVal name As String)
         Try
             'Verifico tamaño
-            Dim request As New System.Net.WebClient
-            request.OpenRead(url).Close()
-            If (Convert.ToInt64(request.ResponseHeaders("Content-Length")) >= 10240) Then
-                request.DownloadFile(url, name)
-            End If
+            Using request As New System.Net.WebClient
+                request.OpenRead(url).Close()
+                If (Convert.ToInt64(request.ResponseHeaders("Content-Length")) >= 10240) Then
+                    request.DownloadFile(url, name)
+                End If
+            End Using
 
         Catch ex As Exception
 

@@ -24,6 +24,22 @@ Public Class InicioTests
     End Sub
 
     <Fact>
+    Public Sub SinCarpetaParaGenerarPdfVigilaLasDemas()
+        Dim carpeta = CarpetaNueva()
+        Dim clave = Registry.LocalMachine.OpenSubKey(Configuracion.CLAVE_REGISTRO, True)
+        Dim carpetaPdf = clave.GetValue(Configuracion.REGISTRO_ARCHIVOS_XML_PDF, Nothing, RegistryValueOptions.DoNotExpandEnvironmentNames)
+        clave.DeleteValue(Configuracion.REGISTRO_ARCHIVOS_XML_PDF)
+        Try
+            IniciarServicio(carpeta)
+        Finally
+            clave.SetValue(Configuracion.REGISTRO_ARCHIVOS_XML_PDF, carpetaPdf, RegistryValueKind.ExpandString)
+        End Try
+
+        File.WriteAllText(Path.Combine(carpeta, "Para Consultar", "nota.txt"), "hola")
+        Assert.True(Esperar(Function() Listo(Path.Combine(carpeta, "Erroneos", "nota_ERROR.txt")), 30))
+    End Sub
+
+    <Fact>
     Public Sub ConfiguracionInvalidaSeRegistraYElServicioSeDetiene()
         Dim carpeta = CarpetaNueva()
         Dim bitacora As New StringWriter()

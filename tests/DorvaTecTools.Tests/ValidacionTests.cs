@@ -62,6 +62,11 @@ namespace DorvaTecTools.Tests
             Assert.Equal(new DateTime(2012, 5, 10, 0, 30, 0), Database.CreateDate("10/05/2012 12:30:00 a.m."));
             Assert.Equal("2012-05-10 0:30:00", Database.CreateISODate("10/05/2012 12:30:00 a.m."));
             Assert.Equal(new DateTime(2012, 5, 10, 12, 30, 0), Database.CreateDate("10/05/2012 12:30:00 p.m."));
+
+            // A connection string of one instance leaves the shared one as it was.
+            string compartida = Database.ConnectionString;
+            new Database("Server=otro;Database=Facturas");
+            Assert.Equal(compartida, Database.ConnectionString);
         }
 
         [Fact]

@@ -396,7 +396,6 @@ namespace CFD
                         validarValorAtributoXML(ref nodoRetencion, "importe", cfdi.ISR);
                         nodoRetenciones.AppendChild(nodoRetencion);
 					}
-
 				}
 				catch { }
 

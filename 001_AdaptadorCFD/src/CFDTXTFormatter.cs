@@ -88,9 +88,9 @@ namespace AdaptadorCFD
             string[] datosSeparados = datos.Split('|');
             string nuevaLinea = string.Empty;
 
-            foreach (var cadena in datosSeparados)
+            foreach (var cadena in datosSeparados.Select(d => d.Trim()))
             {
-                if (cadena.Trim().Equals("EMISOR"))
+                if (cadena.Equals("EMISOR"))
                 {
                     // Skips the empty accumulator so text before the first keyword, or a lone
                     // pipe, does not become a section.
@@ -98,32 +98,32 @@ namespace AdaptadorCFD
                         lineas.Add(nuevaLinea);
                     nuevaLinea = "|EMISOR|";
                 }
-                else if (cadena.Trim().Equals("RECEPTOR"))
+                else if (cadena.Equals("RECEPTOR"))
                 {
                     if (!nuevaLinea.Equals(string.Empty) && !nuevaLinea.Equals("|"))
                         lineas.Add(nuevaLinea);
                     nuevaLinea = "|RECEPTOR|";
                 }
-                else if (cadena.Trim().Equals("COMPROBANTE"))
+                else if (cadena.Equals("COMPROBANTE"))
                 {
                     if (!nuevaLinea.Equals(string.Empty) && !nuevaLinea.Equals("|"))
                         lineas.Add(nuevaLinea);
                     nuevaLinea = "|COMPROBANTE|";
                 }
-                else if (cadena.Trim().Equals("EXPEDIDOEN"))
+                else if (cadena.Equals("EXPEDIDOEN"))
                 {
                     if (!nuevaLinea.Equals(string.Empty) && !nuevaLinea.Equals("|"))
                         lineas.Add(nuevaLinea);
                     nuevaLinea = "|EXPEDIDOEN|";
                 }
-                else if (cadena.Trim().Equals("CONCEPTO"))
+                else if (cadena.Equals("CONCEPTO"))
                 {
                     if (!nuevaLinea.Equals(string.Empty) && !nuevaLinea.Equals("|"))
                         lineas.Add(nuevaLinea);
                     nuevaLinea = "|CONCEPTO|";
                 }
                 else
-                    nuevaLinea += cadena.Trim() + "|";
+                    nuevaLinea += cadena + "|";
             }
             // Flushes the last section, which has no following keyword to close it.
             if (!nuevaLinea.Equals(string.Empty) && !nuevaLinea.Equals("|"))

@@ -75,7 +75,6 @@ namespace DorvaTec.Tools
 			// Inside a transaction the command runs on the transaction's connection, which Commit
 			// or RollBack closes.
 			command.Connection = _sqlTransaction != null ? _sqlConnection : new SqlConnection (_instanceConnectionString);
-			command.Transaction = _sqlTransaction;
 
 			if (IsForUpdate)
 			{
@@ -85,13 +84,13 @@ namespace DorvaTec.Tools
                 
 				if (_sqlTransaction != null)
 				{
-					// The builder makes its commands only when asked; they are asked for here so
-					// that they join the transaction.
+					// The builder makes its commands only when asked, from the select command, which
+					// must be in the transaction first; they are asked for here so that they join it.
+					_adapter.SelectCommand.Transaction = _sqlTransaction;
 					_adapter.UpdateCommand = cmdBuilder.GetUpdateCommand();
 					_adapter.InsertCommand = cmdBuilder.GetInsertCommand();
 					_adapter.DeleteCommand = cmdBuilder.GetDeleteCommand();
 					_adapter.UpdateCommand.Transaction = _sqlTransaction;
-					_adapter.SelectCommand.Transaction = _sqlTransaction;
 					_adapter.InsertCommand.Transaction = _sqlTransaction;
 					_adapter.DeleteCommand.Transaction = _sqlTransaction;
 				}

@@ -349,42 +349,42 @@ namespace AdaptadorCFD
             if (datos[0].Equals(string.Empty))
                 datos = datos.Skip(1).ToArray();
               
-            comprobante.Version = datos[1];
-            comprobante.Serie = string.IsNullOrEmpty(datos[2]) ? null : datos[2];
+            comprobante.Version = datos[(int)EnumComprobanteTXT.Version];
+            comprobante.Serie = string.IsNullOrEmpty(datos[(int)EnumComprobanteTXT.Serie]) ? null : datos[(int)EnumComprobanteTXT.Serie];
 
             try
             {
                 // An unparseable date is ignored here and leaves Fecha at its default.
-                comprobante.Fecha = DateTime.Parse(datos[3], CultureInfo.GetCultureInfo("es-MX"));
+                comprobante.Fecha = DateTime.Parse(datos[(int)EnumComprobanteTXT.Fecha], CultureInfo.GetCultureInfo("es-MX"));
             }
             catch (Exception)
             {                
              
             }
-            comprobante.FormaDePago = datos[4];
-            comprobante.MetodoDePago = string.IsNullOrEmpty(datos[7]) ? null : datos[7];
-            comprobante.NumeroCuentaPago = string.IsNullOrEmpty(datos[21]) ? null : datos[21];
+            comprobante.FormaDePago = datos[(int)EnumComprobanteTXT.FormaDePago];
+            comprobante.MetodoDePago = string.IsNullOrEmpty(datos[(int)EnumComprobanteTXT.MetodoDePago]) ? null : datos[(int)EnumComprobanteTXT.MetodoDePago];
+            comprobante.NumeroCuentaPago = string.IsNullOrEmpty(datos[(int)EnumComprobanteTXT.NumeroCuentaPago]) ? null : datos[(int)EnumComprobanteTXT.NumeroCuentaPago];
             // A bare "$" currency is stored as "PESOS".
-            comprobante.Moneda = string.IsNullOrEmpty(datos[9]) ? null : datos[9] == "$" ? "PESOS" : datos[9];
-            comprobante.NoComprobante = string.IsNullOrEmpty(datos[14]) ? null : datos[14];
-            comprobante.Observaciones = string.IsNullOrEmpty(datos[11]) ? null : datos[11];
-            comprobante.PorcentajeIVA = datos[12];
+            comprobante.Moneda = string.IsNullOrEmpty(datos[(int)EnumComprobanteTXT.Moneda]) ? null : datos[(int)EnumComprobanteTXT.Moneda] == "$" ? "PESOS" : datos[(int)EnumComprobanteTXT.Moneda];
+            comprobante.NoComprobante = string.IsNullOrEmpty(datos[(int)EnumComprobanteTXT.NoComprobante]) ? null : datos[(int)EnumComprobanteTXT.NoComprobante];
+            comprobante.Observaciones = string.IsNullOrEmpty(datos[(int)EnumComprobanteTXT.Observaciones]) ? null : datos[(int)EnumComprobanteTXT.Observaciones];
+            comprobante.PorcentajeIVA = datos[(int)EnumComprobanteTXT.PorcentajeIVA];
             
             try
             {
-                comprobante.SubTotal = Convert.ToDecimal(datos[5]);
+                comprobante.SubTotal = Convert.ToDecimal(datos[(int)EnumComprobanteTXT.Subtotal]);
             }
             catch (Exception)
             {
             }
-            comprobante.CondicionesDePago = string.IsNullOrEmpty(datos[13]) ? null : datos[13];
-            comprobante.InformacionExtra = datos[15]; 
+            comprobante.CondicionesDePago = string.IsNullOrEmpty(datos[(int)EnumComprobanteTXT.CondicionesPago]) ? null : datos[(int)EnumComprobanteTXT.CondicionesPago];
+            comprobante.InformacionExtra = datos[(int)EnumComprobanteTXT.InformacionExtra]; 
             // An empty value means false; any other value must parse as a boolean or this throws.
-            comprobante.EnviarCorreo = !datos[16].Equals(string.Empty) && Convert.ToBoolean(datos[16]); 
+            comprobante.EnviarCorreo = !datos[(int)EnumComprobanteTXT.EnviarCorreo].Equals(string.Empty) && Convert.ToBoolean(datos[(int)EnumComprobanteTXT.EnviarCorreo]); 
 
             try
             {
-                comprobante.CorreoReceptor = datos[17];
+                comprobante.CorreoReceptor = datos[(int)EnumComprobanteTXT.CorreoReceptor];
             }
             catch (Exception)
             {
@@ -392,7 +392,7 @@ namespace AdaptadorCFD
 
             //Intentar Saber Tipo de Comprobante
             try {
-                switch (datos[20].ToUpper()) {
+                switch (datos[(int)EnumComprobanteTXT.TipoCFD].ToUpper()) {
                     case "FACTURA":
                         comprobante.TipoCFD = ComprobanteTipoCFD.factura;
                         break;
@@ -408,24 +408,24 @@ namespace AdaptadorCFD
                 }
             } catch {
             }
-            comprobante.TipoDeCambio = datos[10];
+            comprobante.TipoDeCambio = datos[(int)EnumComprobanteTXT.TipoDeCambio];
             // A voucher type other than ingreso, egreso or traslado is left at its default.
-            if (datos[8].ToUpper().Equals("INGRESO"))
+            if (datos[(int)EnumComprobanteTXT.TipoDeComprobante].ToUpper().Equals("INGRESO"))
             {
                 comprobante.TipoDeComprobante = TipoDeComprobante.ingreso;
             }
-            else if (datos[8].ToUpper().Equals("EGRESO"))
+            else if (datos[(int)EnumComprobanteTXT.TipoDeComprobante].ToUpper().Equals("EGRESO"))
             {
                 comprobante.TipoDeComprobante = TipoDeComprobante.egreso;
             }
-            else if (datos[8].ToUpper().Equals("TRASLADO"))
+            else if (datos[(int)EnumComprobanteTXT.TipoDeComprobante].ToUpper().Equals("TRASLADO"))
             {
                 comprobante.TipoDeComprobante = TipoDeComprobante.traslado;
             }
 
             try
             {
-                comprobante.Total = Convert.ToDecimal(datos[6]);
+                comprobante.Total = Convert.ToDecimal(datos[(int)EnumComprobanteTXT.Total]);
             }
             catch (Exception)
             {
@@ -435,10 +435,10 @@ namespace AdaptadorCFD
             }
 
             // Donation data is read from positions 22 and 23, after the account number.
-            if (datos[20].ToUpper().Equals("DONATIVO")) {
+            if (datos[(int)EnumComprobanteTXT.TipoCFD].ToUpper().Equals("DONATIVO")) {
                 var comDonativo = new ComplementoDonatarias();
-                comDonativo.NoAutorizacion = datos[22];
-                comDonativo.FechaAutorizacion = datos[23];
+                comDonativo.NoAutorizacion = datos[(int)EnumComprobanteTXT.NoAutorizacion];
+                comDonativo.FechaAutorizacion = datos[(int)EnumComprobanteTXT.FechaAutorizacion];
                 comprobante.Donatarias = comDonativo; 
             }
         }
@@ -455,14 +455,14 @@ namespace AdaptadorCFD
             string[] datos = linea.Split('|');
 
             //checar el RFC del emisor
-            if (datos[2].Equals(string.Empty))
+            if (datos[(int)EnumEmisor.RFC].Equals(string.Empty))
                 errores.Add("El RFC del emisor no existe");
-            else if (datos[2].Length > 50)
+            else if (datos[(int)EnumEmisor.RFC].Length > 50)
                 errores.Add("El RFC del emisor tiene una longitud mayor a la establecida (50 caracteres)");
-            else if (!Regex.IsMatch(datos[2], EXPRESION_RFC_CFDI))
+            else if (!Regex.IsMatch(datos[(int)EnumEmisor.RFC], EXPRESION_RFC_CFDI))
                 errores.Add("El RFC del emisor esta incorrecto");
 
-            if (validarRegimen && (datos.Length < 4 || string.IsNullOrEmpty(datos[3])))
+            if (validarRegimen && (datos.Length < 4 || string.IsNullOrEmpty(datos[(int)EnumEmisor.RegimenFiscal])))
                 errores.Add("El Regimen Fiscal el emisor no ha sido indicado.");
         }
 
@@ -475,11 +475,11 @@ namespace AdaptadorCFD
         {
             string[] datos = linea.Split('|');
 
-            comprobante.Emisor.RFC = datos[2];
+            comprobante.Emisor.RFC = datos[(int)EnumEmisor.RFC];
 
             // Regimen is read only for version 3.2. Version has to be set before this runs.
             if (comprobante.Version == "3.2" && datos.Length >= 3) {
-                comprobante.Emisor.Regimen = new RegimenFiscal[1] { new RegimenFiscal(datos[3]) };  
+                comprobante.Emisor.Regimen = new RegimenFiscal[1] { new RegimenFiscal(datos[(int)EnumEmisor.RegimenFiscal]) };  
             }
 
             comprobante.Emisor.DomicilioFiscal = null;
@@ -523,18 +523,18 @@ namespace AdaptadorCFD
              // Address positions: 2 store number, 3 store name, 4 street, 5 exterior no., 6
              // interior no., 7 colonia, 8 localidad, 9 reference, 10 municipality, 11 state, 12
              // country, 13 postal code.
-             comprobante.Emisor.ExpedidoEn.Calle = string.IsNullOrEmpty(datos[4]) ? null : datos[4];
-             comprobante.Emisor.ExpedidoEn.CodigoPostal = string.IsNullOrEmpty(datos[13]) ? null : datos[13];
-             comprobante.Emisor.ExpedidoEn.Colonia = string.IsNullOrEmpty(datos[7]) ? null : datos[7];
-             comprobante.Emisor.ExpedidoEn.Estado = string.IsNullOrEmpty(datos[11]) ? null : datos[11];
-             comprobante.Emisor.ExpedidoEn.Localidad = string.IsNullOrEmpty(datos[8]) ? null : datos[8];
-             comprobante.Emisor.ExpedidoEn.Municipio = string.IsNullOrEmpty(datos[10]) ? null : datos[10];
-             comprobante.Emisor.ExpedidoEn.NoExterior = string.IsNullOrEmpty(datos[5]) ? null : datos[5];
-             comprobante.Emisor.ExpedidoEn.NoInterior = string.IsNullOrEmpty(datos[6]) ? null : datos[6];
-             comprobante.Emisor.ExpedidoEn.NombreTienda = string.IsNullOrEmpty(datos[3]) ? null : datos[3];
-            comprobante.Emisor.ExpedidoEn.NoTienda = string.IsNullOrEmpty(datos[2]) ? null : datos[2];
-             comprobante.Emisor.ExpedidoEn.Pais = string.IsNullOrEmpty(datos[12]) ? null : datos[12];
-            comprobante.Emisor.ExpedidoEn.Referencia = string.IsNullOrEmpty(datos[9]) ? null : datos[9];
+             comprobante.Emisor.ExpedidoEn.Calle = string.IsNullOrEmpty(datos[(int)EnumExpedidoEn.Calle]) ? null : datos[(int)EnumExpedidoEn.Calle];
+             comprobante.Emisor.ExpedidoEn.CodigoPostal = string.IsNullOrEmpty(datos[(int)EnumExpedidoEn.CodigoPostal]) ? null : datos[(int)EnumExpedidoEn.CodigoPostal];
+             comprobante.Emisor.ExpedidoEn.Colonia = string.IsNullOrEmpty(datos[(int)EnumExpedidoEn.Colonia]) ? null : datos[(int)EnumExpedidoEn.Colonia];
+             comprobante.Emisor.ExpedidoEn.Estado = string.IsNullOrEmpty(datos[(int)EnumExpedidoEn.Estado]) ? null : datos[(int)EnumExpedidoEn.Estado];
+             comprobante.Emisor.ExpedidoEn.Localidad = string.IsNullOrEmpty(datos[(int)EnumExpedidoEn.Localidad]) ? null : datos[(int)EnumExpedidoEn.Localidad];
+             comprobante.Emisor.ExpedidoEn.Municipio = string.IsNullOrEmpty(datos[(int)EnumExpedidoEn.Municipio]) ? null : datos[(int)EnumExpedidoEn.Municipio];
+             comprobante.Emisor.ExpedidoEn.NoExterior = string.IsNullOrEmpty(datos[(int)EnumExpedidoEn.NoExterior]) ? null : datos[(int)EnumExpedidoEn.NoExterior];
+             comprobante.Emisor.ExpedidoEn.NoInterior = string.IsNullOrEmpty(datos[(int)EnumExpedidoEn.NoInterior]) ? null : datos[(int)EnumExpedidoEn.NoInterior];
+             comprobante.Emisor.ExpedidoEn.NombreTienda = string.IsNullOrEmpty(datos[(int)EnumExpedidoEn.NombreTienda]) ? null : datos[(int)EnumExpedidoEn.NombreTienda];
+            comprobante.Emisor.ExpedidoEn.NoTienda = string.IsNullOrEmpty(datos[(int)EnumExpedidoEn.NoTienda]) ? null : datos[(int)EnumExpedidoEn.NoTienda];
+             comprobante.Emisor.ExpedidoEn.Pais = string.IsNullOrEmpty(datos[(int)EnumExpedidoEn.Pais]) ? null : datos[(int)EnumExpedidoEn.Pais];
+            comprobante.Emisor.ExpedidoEn.Referencia = string.IsNullOrEmpty(datos[(int)EnumExpedidoEn.Referencia]) ? null : datos[(int)EnumExpedidoEn.Referencia];
         }
 
         /// <summary>
@@ -583,19 +583,19 @@ namespace AdaptadorCFD
         {  
             string[] datos = linea.Split('|');
 
-            comprobante.Receptor.RFC = datos[2];
-            comprobante.Receptor.Nombre = datos[3];
+            comprobante.Receptor.RFC = datos[(int)EnumReceptor.RFCReceptor];
+            comprobante.Receptor.Nombre = datos[(int)EnumReceptor.NombreReceptor];
             // Receiver address uses the same positions 4 to 13 as the branch section.
-            comprobante.Receptor.Domicilio.Calle = string.IsNullOrEmpty(datos[4]) ? null : datos[4];
-            comprobante.Receptor.Domicilio.CodigoPostal = string.IsNullOrEmpty(datos[13]) ? null : datos[13];
-            comprobante.Receptor.Domicilio.Colonia = string.IsNullOrEmpty(datos[7]) ? null : datos[7];
-            comprobante.Receptor.Domicilio.Estado = string.IsNullOrEmpty(datos[11]) ? null : datos[11];
-            comprobante.Receptor.Domicilio.Localidad = string.IsNullOrEmpty(datos[8]) ? null : datos[8];
-            comprobante.Receptor.Domicilio.Municipio = string.IsNullOrEmpty(datos[10]) ? null : datos[10];
-            comprobante.Receptor.Domicilio.NoExterior = string.IsNullOrEmpty(datos[5]) ? null : datos[5];
-            comprobante.Receptor.Domicilio.NoInterior = string.IsNullOrEmpty(datos[6]) ? null : datos[6];
-            comprobante.Receptor.Domicilio.Pais = string.IsNullOrEmpty(datos[12]) ? null : datos[12];
-            comprobante.Receptor.Domicilio.Referencia = string.IsNullOrEmpty(datos[9]) ? null : datos[9];
+            comprobante.Receptor.Domicilio.Calle = string.IsNullOrEmpty(datos[(int)EnumReceptor.Calle]) ? null : datos[(int)EnumReceptor.Calle];
+            comprobante.Receptor.Domicilio.CodigoPostal = string.IsNullOrEmpty(datos[(int)EnumReceptor.CodigoPostal]) ? null : datos[(int)EnumReceptor.CodigoPostal];
+            comprobante.Receptor.Domicilio.Colonia = string.IsNullOrEmpty(datos[(int)EnumReceptor.Colonia]) ? null : datos[(int)EnumReceptor.Colonia];
+            comprobante.Receptor.Domicilio.Estado = string.IsNullOrEmpty(datos[(int)EnumReceptor.Estado]) ? null : datos[(int)EnumReceptor.Estado];
+            comprobante.Receptor.Domicilio.Localidad = string.IsNullOrEmpty(datos[(int)EnumReceptor.Localidad]) ? null : datos[(int)EnumReceptor.Localidad];
+            comprobante.Receptor.Domicilio.Municipio = string.IsNullOrEmpty(datos[(int)EnumReceptor.Municipio]) ? null : datos[(int)EnumReceptor.Municipio];
+            comprobante.Receptor.Domicilio.NoExterior = string.IsNullOrEmpty(datos[(int)EnumReceptor.NoExterior]) ? null : datos[(int)EnumReceptor.NoExterior];
+            comprobante.Receptor.Domicilio.NoInterior = string.IsNullOrEmpty(datos[(int)EnumReceptor.NoInterior]) ? null : datos[(int)EnumReceptor.NoInterior];
+            comprobante.Receptor.Domicilio.Pais = string.IsNullOrEmpty(datos[(int)EnumReceptor.Pais]) ? null : datos[(int)EnumReceptor.Pais];
+            comprobante.Receptor.Domicilio.Referencia = string.IsNullOrEmpty(datos[(int)EnumReceptor.Referencia]) ? null : datos[(int)EnumReceptor.Referencia];
         }
 
         /// <summary>
@@ -624,7 +624,7 @@ namespace AdaptadorCFD
                 if (dato[(int)enumConceptos].Equals(string.Empty))
                     errores.Add("Uno de los conceptos no tiene descripcion");
                 else if (dato[(int)enumConceptos].Length > 300)
-                    errores.Add("La descripcion del concepto " + dato[5] + "tiene una longitud mayor a la establecida (300 caracteres)");
+                    errores.Add("La descripcion del concepto " + dato[(int)EnumConcepto.descripcion] + "tiene una longitud mayor a la establecida (300 caracteres)");
                 else
                 {
                     try //ver si la cantidad es un decimal
@@ -634,7 +634,7 @@ namespace AdaptadorCFD
                     }
                     catch (Exception)
                     {
-                        errores.Add("La cantidad del concepto '" + dato[5] + "' es incorrecta");
+                        errores.Add("La cantidad del concepto '" + dato[(int)EnumConcepto.descripcion] + "' es incorrecta");
                     }
 
                     try //ver si el importe es un decimal valido
@@ -644,17 +644,17 @@ namespace AdaptadorCFD
                     }
                     catch (Exception)
                     {
-                        errores.Add("El importe del concepto '" + dato[5] + "' es incorrecta");
+                        errores.Add("El importe del concepto '" + dato[(int)EnumConcepto.descripcion] + "' es incorrecta");
                     }
 
                     //valor unitario del concepto
                     try
                     {
-                        Convert.ToDecimal(dato[6]);
+                        Convert.ToDecimal(dato[(int)EnumConcepto.valorUnitario]);
                     }
                     catch (Exception)
                     {
-                        errores.Add("El valor unitario del concepto '" + dato[5] + "' es incorrecta");
+                        errores.Add("El valor unitario del concepto '" + dato[(int)EnumConcepto.descripcion] + "' es incorrecta");
                     }
 
                     //impuesto retenido (solo verificar el importe)
@@ -662,26 +662,26 @@ namespace AdaptadorCFD
                     {
                         // An empty retained-tax amount counts as zero; only a non-empty value that
                         // will not parse is an error.
-                        Convert.ToDecimal(dato[12].Equals(string.Empty) ? "0.0" : dato[12]);
+                        Convert.ToDecimal(dato[(int)EnumConcepto.importeImpuestoRetenidoConcepto].Equals(string.Empty) ? "0.0" : dato[(int)EnumConcepto.importeImpuestoRetenidoConcepto]);
                     }
                     catch (Exception)
                     {
                         //ver que no venga vacio el importe
-                        if (!dato[12].Equals(string.Empty))
-                            errores.Add("El importe del impuesto retenido del concepto '" + dato[5] + "' es incorrecta");
+                        if (!dato[(int)EnumConcepto.importeImpuestoRetenidoConcepto].Equals(string.Empty))
+                            errores.Add("El importe del impuesto retenido del concepto '" + dato[(int)EnumConcepto.descripcion] + "' es incorrecta");
                     }
 
 
                     //impuestro trasladado
                     try   //ver el importe del impuesto
                     {
-                        Convert.ToDecimal(dato[10].Equals(string.Empty) ? "0.0" : dato[10]);
+                        Convert.ToDecimal(dato[(int)EnumConcepto.importeImpuestoTrasladadoConcepto].Equals(string.Empty) ? "0.0" : dato[(int)EnumConcepto.importeImpuestoTrasladadoConcepto]);
                     }
                     catch (Exception)
                     {
                         //ver que no venga vacio el importe
-                        if (!dato[10].Equals(string.Empty))
-                            errores.Add("El importe del impuesto trasladado del concepto '" + dato[5] + "' es incorrecta");
+                        if (!dato[(int)EnumConcepto.importeImpuestoTrasladadoConcepto].Equals(string.Empty))
+                            errores.Add("El importe del impuesto trasladado del concepto '" + dato[(int)EnumConcepto.descripcion] + "' es incorrecta");
                     }
                 }
             }
@@ -713,56 +713,56 @@ namespace AdaptadorCFD
                 {
                     // An unparseable quantity or amount is left at zero. Valor unitario is not
                     // guarded and throws on bad input.
-                    comprobante.Conceptos[numConcepto].Cantidad = Convert.ToDecimal(dato[2]);
+                    comprobante.Conceptos[numConcepto].Cantidad = Convert.ToDecimal(dato[(int)EnumConcepto.cantidad]);
                 }
                 catch (Exception)
                 {                   
                 }
 
                 //descripcion del concepto
-                comprobante.Conceptos[numConcepto].Descripcion = dato[5];
+                comprobante.Conceptos[numConcepto].Descripcion = dato[(int)EnumConcepto.descripcion];
                 //importe del concepto
                 try
                 {
-                    comprobante.Conceptos[numConcepto].Importe = Convert.ToDecimal(dato[7]);
+                    comprobante.Conceptos[numConcepto].Importe = Convert.ToDecimal(dato[(int)EnumConcepto.importe]);
                 }
                 catch (Exception)
                 {                    
                 }
 
                 //impuesto retenido del concepto
-                comprobante.Conceptos[numConcepto].ImpuestoRetenidoConcepto = string.IsNullOrEmpty(dato[11]) ? null : dato[11];
+                comprobante.Conceptos[numConcepto].ImpuestoRetenidoConcepto = string.IsNullOrEmpty(dato[(int)EnumConcepto.impuestoRetenidoConcepto]) ? null : dato[(int)EnumConcepto.impuestoRetenidoConcepto];
 
                 //impuesto trasladado del concepto
-                comprobante.Conceptos[numConcepto].ImpuestoTrasladadoConcepto = string.IsNullOrEmpty(dato[8]) ? null : dato[8];
+                comprobante.Conceptos[numConcepto].ImpuestoTrasladadoConcepto = string.IsNullOrEmpty(dato[(int)EnumConcepto.impuestoTrasladadoConcepto]) ? null : dato[(int)EnumConcepto.impuestoTrasladadoConcepto];
 
                 //no identificacion del concepto
-                comprobante.Conceptos[numConcepto].NoIdentificacion = string.IsNullOrEmpty(dato[4]) ? null : dato[4];
+                comprobante.Conceptos[numConcepto].NoIdentificacion = string.IsNullOrEmpty(dato[(int)EnumConcepto.noIdentificacion]) ? null : dato[(int)EnumConcepto.noIdentificacion];
 
                 //tasa trasladado
-                comprobante.Conceptos[numConcepto].TasaImpuestoTrasladadoConcepto = Convert.ToDecimal(dato[9].Equals(string.Empty) ? "0" : dato[9]);
+                comprobante.Conceptos[numConcepto].TasaImpuestoTrasladadoConcepto = Convert.ToDecimal(dato[(int)EnumConcepto.tasaImpuestoTrasladadoConcepto].Equals(string.Empty) ? "0" : dato[(int)EnumConcepto.tasaImpuestoTrasladadoConcepto]);
 
                 //unidad de medidad del concepto
-                comprobante.Conceptos[numConcepto].Unidad = string.IsNullOrEmpty(dato[3]) ? null : dato[3];
+                comprobante.Conceptos[numConcepto].Unidad = string.IsNullOrEmpty(dato[(int)EnumConcepto.unidad]) ? null : dato[(int)EnumConcepto.unidad];
                 //valor unitario del concepto
-                comprobante.Conceptos[numConcepto].ValorUnitario = Convert.ToDecimal(dato[6]);
+                comprobante.Conceptos[numConcepto].ValorUnitario = Convert.ToDecimal(dato[(int)EnumConcepto.valorUnitario]);
                 //importe impuesto retenido del concepto
-                comprobante.Conceptos[numConcepto].ImporteImpuestoRetenidoConcepto = Convert.ToDecimal(dato[12].Equals(string.Empty) ? "0" : dato[12]);
+                comprobante.Conceptos[numConcepto].ImporteImpuestoRetenidoConcepto = Convert.ToDecimal(dato[(int)EnumConcepto.importeImpuestoRetenidoConcepto].Equals(string.Empty) ? "0" : dato[(int)EnumConcepto.importeImpuestoRetenidoConcepto]);
                 //importe impuesto trasladado del concepto
-                comprobante.Conceptos[numConcepto].ImporteImpuestoTrasladadoConcepto = Convert.ToDecimal(dato[10].Equals(string.Empty) ? comprobante.Conceptos[numConcepto].TasaImpuestoTrasladadoConcepto != 0.00m ? (comprobante.Conceptos[numConcepto].Importe * comprobante.Conceptos[numConcepto].TasaImpuestoTrasladadoConcepto / 100.00m).ToString() : "0" : dato[10]);
+                comprobante.Conceptos[numConcepto].ImporteImpuestoTrasladadoConcepto = Convert.ToDecimal(dato[(int)EnumConcepto.importeImpuestoTrasladadoConcepto].Equals(string.Empty) ? comprobante.Conceptos[numConcepto].TasaImpuestoTrasladadoConcepto != 0.00m ? (comprobante.Conceptos[numConcepto].Importe * comprobante.Conceptos[numConcepto].TasaImpuestoTrasladadoConcepto / 100.00m).ToString() : "0" : dato[(int)EnumConcepto.importeImpuestoTrasladadoConcepto]);
 
                 try
                 {
                     // The education supplement is read from positions 17 to 21. A line shorter
                     // than that skips it through the catch.
-                    if (!string.IsNullOrEmpty(dato[17])) {
+                    if (!string.IsNullOrEmpty(dato[(int)EnumConcepto.nombreAlumno])) {
                         var iedu = new ComplementoConceptoIedu();
-                        iedu.NombreAlumno = dato[17];
-                        iedu.Curp = dato[18];
-                        iedu.NivelEducativo = dato[19];
-                        iedu.AutRVOE = dato[20];
-                        if (!string.IsNullOrEmpty(dato[21])) {
-                            iedu.RfcPago = dato[21];
+                        iedu.NombreAlumno = dato[(int)EnumConcepto.nombreAlumno];
+                        iedu.Curp = dato[(int)EnumConcepto.curp];
+                        iedu.NivelEducativo = dato[(int)EnumConcepto.nivelEducativo];
+                        iedu.AutRVOE = dato[(int)EnumConcepto.autRVOE];
+                        if (!string.IsNullOrEmpty(dato[(int)EnumConcepto.rfcPago])) {
+                            iedu.RfcPago = dato[(int)EnumConcepto.rfcPago];
                         }
                         comprobante.Conceptos[numConcepto].Items = new ComplementoConceptoIedu[] { iedu };
                         comprobante.Conceptos[numConcepto].Items[0] = new ComplementoConceptoIedu();
@@ -776,13 +776,13 @@ namespace AdaptadorCFD
                 try {
                     // The local tax is read from positions 13 to 16; an empty amount is derived as
                     // Importe × Tasa / 100, e.g. 500 at 3 gives 15.
-                    if (!string.IsNullOrEmpty(dato[13])) {
+                    if (!string.IsNullOrEmpty(dato[(int)EnumConcepto.ImpuestoLocalTipo])) {
                         var imp = new ImpuestoLocal();
-                        imp.Tipo = dato[13];
-                        imp.Nombre = string.IsNullOrEmpty(dato[14]) ? null : dato[14];
-                        imp.Tasa = !string.IsNullOrEmpty(dato[15]) ? Convert.ToDecimal(dato[15]) : 0.00m;
-                        if (!string.IsNullOrEmpty(dato[16])) {
-                            imp.Importe = Convert.ToDecimal(dato[16]);
+                        imp.Tipo = dato[(int)EnumConcepto.ImpuestoLocalTipo];
+                        imp.Nombre = string.IsNullOrEmpty(dato[(int)EnumConcepto.ImpuestoLocalNombre]) ? null : dato[(int)EnumConcepto.ImpuestoLocalNombre];
+                        imp.Tasa = !string.IsNullOrEmpty(dato[(int)EnumConcepto.ImpuestoLocalTasa]) ? Convert.ToDecimal(dato[(int)EnumConcepto.ImpuestoLocalTasa]) : 0.00m;
+                        if (!string.IsNullOrEmpty(dato[(int)EnumConcepto.ImpuestoLocalImporte])) {
+                            imp.Importe = Convert.ToDecimal(dato[(int)EnumConcepto.ImpuestoLocalImporte]);
                         } else {
                             imp.Importe = imp.Tasa != 0.00m ? comprobante.Conceptos[numConcepto].Importe * (imp.Tasa / 100.00m) : 0.00m;
                         }
@@ -805,12 +805,12 @@ namespace AdaptadorCFD
             dato = dato.Skip(1).ToArray();
 
             // An empty total falls back to the sum over all line items.
-            comprobante.Impuestos.TotalImpuestosRetenidos = dato[18].Equals(string.Empty)
+            comprobante.Impuestos.TotalImpuestosRetenidos = dato[(int)EnumComprobanteTXT.TotalImpuestosRetenidos].Equals(string.Empty)
                                                             ? comprobante.Conceptos.Sum(item => item.ImporteImpuestoRetenidoConcepto)
-                                                            : Convert.ToDecimal(dato[18]);
-            comprobante.Impuestos.TotalImpuestosTrasladados = dato[19].Equals(string.Empty)
+                                                            : Convert.ToDecimal(dato[(int)EnumComprobanteTXT.TotalImpuestosRetenidos]);
+            comprobante.Impuestos.TotalImpuestosTrasladados = dato[(int)EnumComprobanteTXT.TotalImpuestosTrasladados].Equals(string.Empty)
                                                             ? comprobante.Conceptos.Sum(item => item.ImporteImpuestoTrasladadoConcepto)
-                                                            : Convert.ToDecimal(dato[19]);
+                                                            : Convert.ToDecimal(dato[(int)EnumComprobanteTXT.TotalImpuestosTrasladados]);
 
             comprobante.CamposAdicionalesComprobante = null;
         }

@@ -50,11 +50,11 @@ namespace AdaptadorCFD
             // The text is read once because it is parsed several times below: the well-formedness
             // load, type detection, validation and deserialization.
             string cadenaLeida = datos.ReadToEnd();
-            XmlDocument op = new XmlDocument();
+            XmlDocument docXML = new XmlDocument();
             // Without a resolver, external DTDs and entities are not fetched. LoadXml throws
             // XmlException on malformed input before any type detection happens.
-            op.XmlResolver = null;
-            op.LoadXml(cadenaLeida);
+            docXML.XmlResolver = null;
+            docXML.LoadXml(cadenaLeida);
             // The checks run in this order, CFD, then CFDI, then DotnetXML, and the first match
             // decides the type.
             if (ComprobanteCFD.EsComprobanteCFD(cadenaLeida))
@@ -84,9 +84,9 @@ namespace AdaptadorCFD
                     ComprobanteDotnetXML.ProbarDotnetXMLValido(cadenaLeida);
                 }
                 string version = "";
-                if (op.DocumentElement != null && op.DocumentElement.Attributes != null && op.DocumentElement.Attributes["version"] != null)
+                if (docXML.DocumentElement != null && docXML.DocumentElement.Attributes != null && docXML.DocumentElement.Attributes["version"] != null)
                 {
-                    version = op.DocumentElement.Attributes["version"].Value;
+                    version = docXML.DocumentElement.Attributes["version"].Value;
                 }
                 // version is never null here; it is an empty string when the root has no version
                 // attribute. Only 2.0 and 3.0 go through the custom ReadXml. Every other value

@@ -390,7 +390,7 @@ namespace AdaptadorCFD
         public string Serialize()
         {
             string xmlResult;
-            var ns = (this.Version == "3.2" || this.Version == "2.2")
+            var serializador = (this.Version == "3.2" || this.Version == "2.2")
                          ? new XmlSerializer(typeof (ComprobanteDotnetXML))
                          : new XmlSerializer(typeof (ComprobanteDotnetXML), SobrescriturasVersion31());
             var mem_stream = new MemoryStream();
@@ -399,7 +399,7 @@ namespace AdaptadorCFD
             XmlWriter writer = new XmlTextWriter(mem_stream, new System.Text.UTF8Encoding(false));
             try
             {
-                ns.Serialize(writer, this);
+                serializador.Serialize(writer, this);
             }
             finally
             {

@@ -94,7 +94,7 @@ namespace DorvaTec.Tools {
                                     if (dt.Columns[dc.ColumnName].DataType == typeof(Boolean)) {
                                         // Any value other than the exact text "False" stores true,
                                         // including "false" and "0".
-                                        row[dc.ColumnName] = (input[key] == "False" ? 0 : 1) != 0;
+                                        row[dc.ColumnName] = input[key] != "False";
                                     }
 
                                     #endregion
@@ -170,8 +170,7 @@ namespace DorvaTec.Tools {
         public static void SetFormDataRow(DataRow datos, Control.ControlCollection controls) {
             // Reads the tagged controls and writes them into the row, so the row receives only
             // columns whose Tag matches.
-            var v = GetNameValueCollection(controls);
-            SetDataRowFromNameValueCollection(datos, v);
+            SetDataRowFromNameValueCollection(datos, GetNameValueCollection(controls));
         }
 
         /// <summary>
@@ -181,9 +180,8 @@ namespace DorvaTec.Tools {
         /// <param name="datos">Datos a contener dentro del form</param>
         /// <param name="controls">Control donde se escribiran los datos</param>
         public static void SetFormCollection(DataRow datos, Control.ControlCollection controls) {
-            var tmp = new DataView(datos.Table);
             // The row is shown through its own DataRowView in a view of its table.
-            foreach (DataRowView fila in tmp)
+            foreach (DataRowView fila in new DataView(datos.Table))
                 if (fila.Row == datos)
                     SetFormCollection(fila, controls);
         }
@@ -204,9 +202,9 @@ namespace DorvaTec.Tools {
                     }
                     // The column check here is case-insensitive, like
                     // DataColumnCollection.Contains, so Tag case need not match.
-                    if (c.Tag != null && !(c.Tag.ToString() == String.Empty) && Database.NotNull(c.Tag) != String.Empty && datos.DataView.Table.Columns.Contains((String)c.Tag)) {
+                    if (c.Tag != null && c.Tag.ToString() != String.Empty && Database.NotNull(c.Tag) != String.Empty && datos.DataView.Table.Columns.Contains((String)c.Tag)) {
                         if (c.GetType() == typeof(CheckBox)) {
-                            ((CheckBox)c).Checked = (Database.NotNull(datos[(String)c.Tag]) == "True" ? 1 : 0) != 0;
+                            ((CheckBox)c).Checked = Database.NotNull(datos[(String)c.Tag]) == "True";
                         } else if (c.GetType() == typeof(ComboBox) && ((ComboBox)c).DataSource != null) {
                             ((ComboBox)c).SelectedValue = datos[(String)c.Tag];
                         } else if (c.GetType() == typeof(DateTimePicker)) {

@@ -493,12 +493,12 @@ namespace WinConnector.Core
                 {
                     case VARIABLE_RFC_EMISOR:
                         nombreArchivo.Append(
-                            ((CFD.Contribuyente)cfdi.DatosEmisor).RFC.ToUpper()
+                            cfdi.DatosEmisor.RFC.ToUpper()
                         );
                         break;
                     case VARIABLE_RFC_RECEPTOR:
                         nombreArchivo.Append(
-                            ((CFD.Contribuyente)cfdi.DatosReceptor).RFC.ToUpper()
+                            cfdi.DatosReceptor.RFC.ToUpper()
                         );
                         break;
                     case VARIABLE_SERIE:
@@ -609,12 +609,12 @@ namespace WinConnector.Core
                         break;
                     case VARIABLE_SERIE:
                         nombreArchivo.Append(
-                            "A"
+                            EJEMPLO_SERIE
                         );
                         break;
                     case VARIABLE_FOLIO:
                         nombreArchivo.Append(
-                            "1"
+                            EJEMPLO_FOLIO
                         );
                         break;
                     case VARIABLE_TIPO:

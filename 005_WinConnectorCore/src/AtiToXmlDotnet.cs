@@ -37,32 +37,32 @@ namespace WinConnector.Core
 		{
 			List<String> lineas = StreamtoList(archivoEntrada);
 
-			List<b<string>> emitidaRecibida = (from linea in lineas
+			List<Campo<string>> emitidaRecibida = (from linea in lineas
 													where linea.ToUpper().StartsWith("TIPODECOMPROBANTE")
-													select new b<string>(linea.Remove(0, 70))).ToList();
+													select new Campo<string>(linea.Remove(0, 70))).ToList();
 
 
-			List<b<string>> nSucursal = (from linea in lineas
+			List<Campo<string>> nSucursal = (from linea in lineas
 											where linea.ToUpper().StartsWith("NUMERODESUCURSAL")
-											select new b<string>(linea.Remove(0, 70))).ToList();
+											select new Campo<string>(linea.Remove(0, 70))).ToList();
 
 			String[] s = Series.Split(';');
 
-			String sucursal = nSucursal[0].dato.ToUpper().ToString();
+			String sucursal = nSucursal[0].dato.ToUpper();
 
 			// Matching is by substring anywhere in the entry, and the first match wins. If no
 			// entry matches, series[0] throws.
 			var series = (from linea in s
 							where linea.Contains(sucursal)
-							select new b<string[]>(linea.Replace(sucursal + ":", "").Split(','))).ToArray();
+							select new Campo<string[]>(linea.Replace(sucursal + ":", "").Split(','))).ToArray();
 
 			// Any other document type leaves the previously stored series unchanged.
-			if (emitidaRecibida[0].dato.ToUpper().ToString() == "INGRESO")
+			if (emitidaRecibida[0].dato.ToUpper() == "INGRESO")
 			{
 				_serie = series[0].dato[0].Replace("F=", "").ToString();
 			}
 
-			if (emitidaRecibida[0].dato.ToUpper().ToString() == "EGRESO")
+			if (emitidaRecibida[0].dato.ToUpper() == "EGRESO")
 			{
 				_serie = series[0].dato[1].Replace("N=", "").ToString();
 			}
@@ -133,7 +133,7 @@ namespace WinConnector.Core
 			var montoDescuento = (from linea in lineaDescuento
 								  where linea.ToUpper().StartsWith("DESCUENTO")
 							 && linea.Length > 70
-								  select new b<string>(linea.Remove(0, 70))).ToList();
+								  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (montoDescuento.Count > 0)
 			{
 				XmlElement concepto = docXml.CreateElement("Concepto");
@@ -143,7 +143,7 @@ namespace WinConnector.Core
 				var motivoDescuento = (from linea in lineaDescuento
 									   where linea.ToUpper().StartsWith("MOTIVODESCUENTO")
 									   && linea.Length > 70
-									   select new b<string>(linea.Remove(0, 70))).ToList();
+									   select new Campo<string>(linea.Remove(0, 70))).ToList();
 				if (motivoDescuento.Count > 0)
 				{
 					concepto.SetAttribute("descripcion", motivoDescuento[0].dato.ToString());
@@ -161,7 +161,7 @@ namespace WinConnector.Core
 		{
 			var listaAduanera = (from linea in listaConceptos
 								 where linea.StartsWith("/comprobante/conceptos/concepto/informacionaduanera")
-								 select new b<String>(linea)).ToList();
+								 select new Campo<String>(linea)).ToList();
 			if (listaAduanera.Count() >= 1)
 			{
 				int i = 0;
@@ -222,7 +222,7 @@ namespace WinConnector.Core
 			var importeTrasladados = (from linea in listatotalimpuestos
 									  where linea.ToUpper().StartsWith("TOTALIMPUESTOSTRASLADADOS")
 						   && linea.Length > 70
-									  select new b<string>(linea.Remove(0, 70))).ToList();
+									  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (importeTrasladados.Count() > 0)
 			{
 				importeImpuestosTraslados.Value = importeTrasladados[0].dato.ToString();
@@ -231,7 +231,7 @@ namespace WinConnector.Core
 			var importeRetenidos = (from linea in listatotalimpuestos
 			                        where linea.ToUpper().StartsWith("TOTALIMPUESTOSRETENIDOS")
 			                        && linea.Length > 70
-			                        select new b<string>(linea.Remove(0, 70))).ToList();
+			                        select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (importeRetenidos.Count() > 0)
 			{
 				importeImpuestosRetenidos.Value = importeRetenidos[0].dato.ToString();
@@ -248,7 +248,7 @@ namespace WinConnector.Core
 			var listaRetenidos = (from linea in listaRetenciones
 								  where linea.ToUpper().StartsWith("TIPOIMPUESTO")
 							&& linea.Length > 70
-								  select new b<String>(linea)).ToList();
+								  select new Campo<String>(linea)).ToList();
 			// This pass runs only if some TIPOIMPUESTO line has a value beyond column 70.
 			if (listaRetenidos.Count() > 0)
 			{
@@ -399,17 +399,17 @@ namespace WinConnector.Core
 			// matching line shorter than 70 characters throws in Remove.
 			var rfc = (from linea in listaReceptor
 					   where linea.ToUpper().StartsWith("RFC")
-					   select new b<string>(linea.Remove(0, 70))).ToList();
+					   select new Campo<string>(linea.Remove(0, 70))).ToList();
 			Receptor.SetAttribute("rfc", rfc[0].dato.ToString());
 
 			var nombre = (from linea in listaReceptor
 						  where linea.ToUpper().StartsWith("NOMBRE")
-						  select new b<string>(linea.Remove(0, 70))).ToList();
+						  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			Receptor.SetAttribute("nombre", nombre[0].dato.ToString());
 			var calle = (from linea in listaReceptor
 						 where linea.ToUpper().StartsWith("CALLE")
 						 && linea.Length > 70
-						 select new b<string>(linea.Remove(0, 70))).ToList();
+						 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			// Optional fields need a value beyond column 70; a line of exactly 70 characters
 			// counts as absent.
 			if (calle.Count() > 0)
@@ -419,7 +419,7 @@ namespace WinConnector.Core
 			var noExterior = (from linea in listaReceptor
 							  where linea.ToUpper().StartsWith("NOEXTERIOR")
 							  && linea.Length > 70
-							  select new b<string>(linea.Remove(0, 70))).ToList();
+							  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (noExterior.Count() > 0)
 			{
 				ReceptorDomicilio.SetAttribute("noExterior", noExterior[0].dato.ToString());
@@ -427,7 +427,7 @@ namespace WinConnector.Core
 			var noInterior = (from linea in listaReceptor
 							  where linea.ToUpper().StartsWith("NOINTERIOR")
 							  && linea.Length > 70
-							  select new b<string>(linea.Remove(0, 70))).ToList();
+							  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (noInterior.Count() > 0)
 			{
 				ReceptorDomicilio.SetAttribute("noInterior", noInterior[0].dato.ToString());
@@ -435,7 +435,7 @@ namespace WinConnector.Core
 			var colonia = (from linea in listaReceptor
 						   where linea.ToUpper().StartsWith("COLONIA")
 						   && linea.Length > 70
-						   select new b<string>(linea.Remove(0, 70))).ToList();
+						   select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (colonia.Count > 0)
 			{
 				ReceptorDomicilio.SetAttribute("colonia", colonia[0].dato.ToString());
@@ -443,7 +443,7 @@ namespace WinConnector.Core
 			var localidad = (from linea in listaReceptor
 							 where linea.ToUpper().StartsWith("LOCALIDAD")
 						&& linea.Length > 70
-							 select new b<string>(linea.Remove(0, 70))).ToList();
+							 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (localidad.Count > 0)
 			{
 				ReceptorDomicilio.SetAttribute("localidad", localidad[0].dato.ToString());
@@ -451,7 +451,7 @@ namespace WinConnector.Core
 			var municipio = (from linea in listaReceptor
 							 where linea.ToUpper().StartsWith("MUNICIPIO")
 						&& linea.Length > 70
-							 select new b<string>(linea.Remove(0, 70))).ToList();
+							 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (municipio.Count > 0)
 			{
 				ReceptorDomicilio.SetAttribute("municipio", municipio[0].dato.ToString());
@@ -459,19 +459,19 @@ namespace WinConnector.Core
 			var estado = (from linea in listaReceptor
 						  where linea.ToUpper().StartsWith("ESTADO")
 						  && linea.Length > 70
-						  select new b<string>(linea.Remove(0, 70))).ToList();
+						  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (estado.Count > 0)
 			{
 				ReceptorDomicilio.SetAttribute("estado", estado[0].dato.ToString());
 			}
 			var pais = (from linea in listaReceptor
 						where linea.ToUpper().StartsWith("PAIS")
-						select new b<string>(linea.Remove(0, 70))).ToList();
+						select new Campo<string>(linea.Remove(0, 70))).ToList();
 			ReceptorDomicilio.SetAttribute("pais", pais[0].dato.ToString());
 			var cp = (from linea in listaReceptor
 					  where linea.ToUpper().StartsWith("CODIGOPOSTAL")
 					  && linea.Length > 70
-					  select new b<string>(linea.Remove(0, 70))).ToList();
+					  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (cp.Count > 0)
 			{
 				ReceptorDomicilio.SetAttribute("codigoPostal", cp[0].dato.ToString());
@@ -486,11 +486,11 @@ namespace WinConnector.Core
 
 			var rfc = (from linea in listaEmisor
 					   where linea.ToUpper().StartsWith("RFC")
-					   select new b<string>(linea.Remove(0, 70))).ToList();
-			Emisor.SetAttribute("rfc", rfc[0].dato.ToUpper().ToString());
+					   select new Campo<string>(linea.Remove(0, 70))).ToList();
+			Emisor.SetAttribute("rfc", rfc[0].dato.ToUpper());
 			var nombre = (from linea in listaEmisor
 						  where linea.ToUpper().StartsWith("NOMBRE")
-						  select new b<string>(linea.Remove(0, 70))).ToList();
+						  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			Emisor.SetAttribute("nombre", nombre[0].dato.ToString());
 			var archivoAti = new List<string>();
 			// The emisor lines arrive without their own marker, because obtenerLinea excludes the
@@ -503,7 +503,7 @@ namespace WinConnector.Core
 			Emisor.AppendChild(crearNodoEmisorDomicilio(ref docXml, archivoAti));
 			var buscaExpedido = (from linea in listaEmisor
 								 where linea.ToUpper().StartsWith("/COMPROBANTE/EMISOR/EXPEDIDOEN")
-								 select new b<string>(linea)).ToList();
+								 select new Campo<string>(linea)).ToList();
 			if (buscaExpedido.Count() > 0)
 			{
 				// No Receptor marker exists in this sublist, so ExpedidoEn runs to the end of the
@@ -515,7 +515,7 @@ namespace WinConnector.Core
 			XmlElement Regimen = docXml.CreateElement("RegimenFiscal");
 			var fiscal = (from linea in listaEmisor
 						  where linea.ToUpper().StartsWith("REGIMEN")
-						  select new b<string>(linea.Remove(0, 70))).ToList();
+						  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			Regimen.SetAttribute("Regimen", fiscal[0].dato.ToString());
 			Emisor.AppendChild(Regimen);
 			docXml.GetElementsByTagName("Comprobante")[0].AppendChild(Emisor);
@@ -529,12 +529,12 @@ namespace WinConnector.Core
 			XmlElement Domicilio = docXml.CreateElement("ExpedidoEn");
 			var calle = (from linea in listaEmisorDomicilio
 						 where linea.ToUpper().StartsWith("CALLE")
-						 select new b<string>(linea.Remove(0, 70))).ToList();
+						 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			Domicilio.SetAttribute("calle", calle[0].dato.ToString());
 			var colonia = (from linea in listaEmisorDomicilio
 						   where linea.ToUpper().StartsWith("COLONIA")
 						   && linea.Length > 70
-						   select new b<string>(linea.Remove(0, 70))).ToList();
+						   select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (colonia.Count() > 0)
 			{
 				Domicilio.SetAttribute("colonia", colonia[0].dato.ToString());
@@ -542,7 +542,7 @@ namespace WinConnector.Core
 			var localidad = (from linea in listaEmisorDomicilio
 							 where linea.ToUpper().StartsWith("LOCALIDAD")
 						&& linea.Length > 70
-							 select new b<string>(linea.Remove(0, 70))).ToList();
+							 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (localidad.Count() > 0)
 			{
 				Domicilio.SetAttribute("localidad", localidad[0].dato.ToString());
@@ -550,7 +550,7 @@ namespace WinConnector.Core
 			var municipio = (from linea in listaEmisorDomicilio
 							 where linea.ToUpper().StartsWith("MUNICIPIO")
 						&& linea.Length > 70
-							 select new b<string>(linea.Remove(0, 70))).ToList();
+							 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (municipio.Count() > 0)
 			{
 				Domicilio.SetAttribute("municipio", municipio[0].dato.ToString());
@@ -558,19 +558,19 @@ namespace WinConnector.Core
 			var estado = (from linea in listaEmisorDomicilio
 						  where linea.ToUpper().StartsWith("ESTADO")
 						  && linea.Length > 70
-						  select new b<string>(linea.Remove(0, 70))).ToList();
+						  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (estado.Count() > 0)
 			{
 				Domicilio.SetAttribute("estado", estado[0].dato.ToString());
 			}
 			var pais = (from linea in listaEmisorDomicilio
 						where linea.ToUpper().StartsWith("PAIS")
-						select new b<string>(linea.Remove(0, 70))).ToList();
+						select new Campo<string>(linea.Remove(0, 70))).ToList();
 			Domicilio.SetAttribute("pais", pais[0].dato.ToString());
 			var cp = (from linea in listaEmisorDomicilio
 					  where linea.ToUpper().StartsWith("CODIGOPOSTAL")
 					  && linea.Length > 70
-					  select new b<string>(linea.Remove(0, 70))).ToList();
+					  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (cp.Count() > 0)
 			{
 				Domicilio.SetAttribute("codigoPostal", cp[0].dato.ToString());
@@ -584,7 +584,7 @@ namespace WinConnector.Core
 			var calle = (from linea in listaEmisorDomicilio
 						 where linea.ToUpper().StartsWith("CALLE")
 						 && linea.Length > 70
-						 select new b<string>(linea.Remove(0, 70))).ToList();
+						 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (calle.Count() > 0)
 			{
 				Domicilio.SetAttribute("calle", calle[0].dato.ToString());
@@ -592,7 +592,7 @@ namespace WinConnector.Core
 			var noExterior = (from linea in listaEmisorDomicilio
 							  where linea.ToUpper().StartsWith("NOEXTERIOR")
 							  && linea.Length > 70
-							  select new b<string>(linea.Remove(0, 70))).ToList();
+							  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (noExterior.Count() > 0)
 			{
 				Domicilio.SetAttribute("noExterior", noExterior[0].dato.ToString());
@@ -600,7 +600,7 @@ namespace WinConnector.Core
 			var noInterior = (from linea in listaEmisorDomicilio
 							  where linea.ToUpper().StartsWith("NOINTERIOR")
 							  && linea.Length > 70
-							  select new b<string>(linea.Remove(0, 70))).ToList();
+							  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (noInterior.Count() > 0)
 			{
 				Domicilio.SetAttribute("noInterior", noInterior[0].dato.ToString());
@@ -608,7 +608,7 @@ namespace WinConnector.Core
 			var colonia = (from linea in listaEmisorDomicilio
 						   where linea.ToUpper().StartsWith("COLONIA")
 						   && linea.Length > 70
-						   select new b<string>(linea.Remove(0, 70))).ToList();
+						   select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (colonia.Count() > 0)
 			{
 				Domicilio.SetAttribute("colonia", colonia[0].dato.ToString());
@@ -616,7 +616,7 @@ namespace WinConnector.Core
 			var localidad = (from linea in listaEmisorDomicilio
 							 where linea.ToUpper().StartsWith("LOCALIDAD")
 						&& linea.Length > 70
-							 select new b<string>(linea.Remove(0, 70))).ToList();
+							 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (localidad.Count() > 0)
 			{
 				Domicilio.SetAttribute("localidad", localidad[0].dato.ToString());
@@ -624,7 +624,7 @@ namespace WinConnector.Core
 			var municipio = (from linea in listaEmisorDomicilio
 							 where linea.ToUpper().StartsWith("MUNICIPIO")
 						&& linea.Length > 70
-							 select new b<string>(linea.Remove(0, 70))).ToList();
+							 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (municipio.Count() > 0)
 			{
 				Domicilio.SetAttribute("municipio", municipio[0].dato.ToString());
@@ -632,7 +632,7 @@ namespace WinConnector.Core
 			var estado = (from linea in listaEmisorDomicilio
 						  where linea.ToUpper().StartsWith("ESTADO")
 						  && linea.Length > 70
-						  select new b<string>(linea.Remove(0, 70))).ToList();
+						  select new Campo<string>(linea.Remove(0, 70))).ToList();
 
 			if (estado.Count() > 0)
 			{
@@ -640,12 +640,12 @@ namespace WinConnector.Core
 			}
 			var pais = (from linea in listaEmisorDomicilio
 						where linea.ToUpper().StartsWith("PAIS")
-						select new b<string>(linea.Remove(0, 70))).ToList();
+						select new Campo<string>(linea.Remove(0, 70))).ToList();
 			Domicilio.SetAttribute("pais", pais[0].dato.ToString());
 			var cp = (from linea in listaEmisorDomicilio
 					  where linea.ToUpper().StartsWith("CODIGOPOSTAL")
 					  && linea.Length > 70
-					  select new b<string>(linea.Remove(0, 70))).ToList();
+					  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (cp.Count() > 0)
 			{
 				Domicilio.SetAttribute("codigoPostal", cp[0].dato.ToString());
@@ -668,7 +668,7 @@ namespace WinConnector.Core
 			var serie = (from linea in listaComprobante
 						 where linea.ToUpper().StartsWith("SERIE")
 						 && linea.Length > 70
-						 select new b<string>(linea.Remove(0, 70))).ToList();
+						 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (serie.Count > 0)
 			{
 				comprobante.SetAttribute("serie", serie[0].dato.ToString());
@@ -681,13 +681,13 @@ namespace WinConnector.Core
 
 			var tipoComprobante = (from linea in listaComprobante
 								   where linea.ToUpper().StartsWith("TIPODECOMPROBANTE")
-								   select new b<string>(linea.Remove(0, 70))).ToList();
+								   select new Campo<string>(linea.Remove(0, 70))).ToList();
 			comprobante.SetAttribute("tipoDeComprobante", tipoComprobante[0].dato.ToLower().ToString());
 
 			var fecha = (from linea in listaComprobante
 						 where linea.ToUpper().StartsWith("FECHA")
 						 && linea.Length > 70
-						 select new b<string>(linea.Remove(0, 70))).ToList();
+						 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (fecha.Count() > 0)
 			{
 				string fechaConvertida = convertirFormato8601(fecha[0].dato.ToString());
@@ -699,21 +699,21 @@ namespace WinConnector.Core
 			}
 			var formaPago = (from linea in listaComprobante
 							 where linea.ToUpper().StartsWith("FORMADEPAGO")
-							 select new b<string>(linea.Remove(0, 70))).ToList();
+							 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			comprobante.SetAttribute("formaDePago", formaPago[0].dato.ToString());
 			var subTotal = (from linea in listaComprobante
 							where linea.ToUpper().StartsWith("SUBTOTAL")
-							select new b<string>(linea.Remove(0, 70))).ToList();
+							select new Campo<string>(linea.Remove(0, 70))).ToList();
 			comprobante.SetAttribute("subTotal", subTotal[0].dato.ToString());
 			// Prefix match: the plain TOTAL line must come before any other header line starting
 			// with TOTAL, since only the first match is used.
 			var total = (from linea in listaComprobante
 						 where linea.ToUpper().StartsWith("TOTAL")
-						 select new b<string>(linea.Remove(0, 70))).ToList();
+						 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			comprobante.SetAttribute("total", total[0].dato.ToString());
 			var metodoDePago = (from linea in listaComprobante
 								where linea.ToUpper().StartsWith("METODODEPAGO")
-								select new b<string>(linea.Remove(0, 70))).ToList();
+								select new Campo<string>(linea.Remove(0, 70))).ToList();
 			comprobante.SetAttribute("metodoDePago", metodoDePago[0].dato.ToString());
 			// Any method text containing one of these words, in any case, gets the fixed account
 			// placeholder.
@@ -725,7 +725,7 @@ namespace WinConnector.Core
 			var moneda = (from linea in listaComprobante
 						  where linea.ToUpper().StartsWith("MONEDA")
 						  && linea.Length > 70
-						  select new b<string>(linea.Remove(0, 70))).ToList();
+						  select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (moneda.Count > 0)
 			{
 				comprobante.SetAttribute("moneda", moneda[0].dato.ToString());
@@ -736,7 +736,7 @@ namespace WinConnector.Core
 			var tipoDeCambio = (from linea in listaComprobante
 								where linea.ToUpper().StartsWith("TIPODECAMBIO")
 								&& linea.Length > 70
-								select new b<string>(linea.Remove(0, 70))).ToList();
+								select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (tipoDeCambio.Count() > 0)
 			{
 				comprobante.SetAttribute("tipoDeCambio", tipoDeCambio[0].dato.ToLower().ToString());
@@ -747,13 +747,13 @@ namespace WinConnector.Core
 
 			var condicionesDePago = (from linea in listaComprobante
 									 where linea.ToUpper().StartsWith("CONDICIONESDEPAGO")
-									 select new b<string>(linea.Remove(0, 70))).ToList();
+									 select new Campo<string>(linea.Remove(0, 70))).ToList();
 
 			comprobante.SetAttribute("condicionesDePago", condicionesDePago[0].dato.ToString());
 			var noComprobante = (from linea in listaComprobante
 								 where linea.ToUpper().StartsWith("FOLIOINTERNO")
 								 && linea.Length > 70
-								 select new b<string>(linea.Remove(0, 70))).ToList();
+								 select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (noComprobante.Count() > 0)
 			{
 				comprobante.SetAttribute("noComprobante", noComprobante[0].dato.ToString());
@@ -762,16 +762,16 @@ namespace WinConnector.Core
 			var numeroCliente = (from linea in listaComprobante
 								 where linea.ToUpper().StartsWith("NUMEROCLIENTE")
 								 && linea.Length > 70
-								 select new b<string>(linea.Remove(0, 70))).ToList();
+								 select new Campo<string>(linea.Remove(0, 70))).ToList();
 
 			var numeroPedido = (from linea in listaComprobante
 								where linea.ToUpper().StartsWith("NUMEROPEDIDO")
 								&& linea.Length > 70
-								select new b<string>(linea.Remove(0, 70))).ToList();
+								select new Campo<string>(linea.Remove(0, 70))).ToList();
 			var nombreComprador = (from linea in listaComprobante
 								   where linea.ToUpper().StartsWith("NOMBRECOMPRADOR")
 								   && linea.Length > 70
-								   select new b<string>(linea.Remove(0, 70))).ToList();
+								   select new Campo<string>(linea.Remove(0, 70))).ToList();
 			// The separator is a verbatim string: four literal characters (backslash, r,
 			// backslash, n), not a line break. Customer 123 and order P9 give "Número Cliente:
 			// 123\r\nNúmero Pedido: P9\r\n".
@@ -789,7 +789,7 @@ namespace WinConnector.Core
 			var enviarCorreo = (from linea in listaComprobante
 								where linea.ToUpper().StartsWith("CUENTASEMAILENVIO")
 								&& linea.Length > 70
-								select new b<string>(linea.Remove(0, 70))).ToList();
+								select new Campo<string>(linea.Remove(0, 70))).ToList();
 			if (enviarCorreo.Count > 0)
 			{
 				var EmailEmisor = new StringBuilder();
@@ -822,7 +822,7 @@ namespace WinConnector.Core
 			var tipoCFD = (from linea in listaComprobante
 						   where linea.ToUpper().StartsWith("TIPODECFD")
 						   && linea.Length > 70
-						   select new b<string>(linea.Remove(0, 70))).ToList();
+						   select new Campo<string>(linea.Remove(0, 70))).ToList();
 			// A value containing "factura" is kept, lower-cased. Any other value becomes
 			// "credito", and a missing line means "factura".
 			if (tipoCFD.Count > 0)

@@ -555,11 +555,10 @@ namespace CFD
             double monto;
             double retencion;
             double trasladoImporte;
-            double base1;
+            double totalCalculado;
             double trasladobases;
             double retencionBases;
-            string result1;
-            Impuesto impImp;
+            string resultado;
 
             try
             {
@@ -770,7 +769,7 @@ namespace CFD
 
                 monto = 0.00d;
                 retencion = 0.00d;
-                base1 = 0.00d;
+                totalCalculado = 0.00d;
                 trasladoImporte = 0.00d;
                 trasladobases = 0.00d;
                 retencionBases = 0.00d;
@@ -870,7 +869,7 @@ namespace CFD
 
                 // Total fallback = imports - retentions + transfers + local transfers - local
                 // retentions. Example: 1000 - 100 + 160 + 20 - 0 = 1080.
-                base1 = monto - retencion + trasladoImporte + trasladobases - retencionBases;
+                totalCalculado = monto - retencion + trasladoImporte + trasladobases - retencionBases;
 
                 // The computed totals are used only when no value was supplied. They are set after
                 // the Comprobante row is written, so the database keeps what was passed in.
@@ -904,16 +903,16 @@ namespace CFD
                 }
                 else
                 {
-                    Total = base1.ToString();
+                    Total = totalCalculado.ToString();
                 }
                 
-                result1 =  "1";
+                resultado =  "1";
             }
             catch (Exception ex) 
             {
-                result1 = ex.Message +" "+ex.StackTrace;
+                resultado = ex.Message +" "+ex.StackTrace;
             }
-           return result1;
+           return resultado;
         }
         public void ImpuestosLocales(string idConcepto, ConceptoComprobante concepto)
         {
@@ -1808,8 +1807,7 @@ namespace CFD
         public string ImporteEnLetra()
         {
             
-            Num2Text num = new Num2Text();
-            string p = num.MonedaAPalabras(_total, _moneda);
+            string p = new Num2Text().MonedaAPalabras(_total, _moneda);
             double dblTipoCambio = Convert.ToDouble(_tipoCambio);
             // "M.N." is added only for pesos at an exchange rate of exactly 1.
             if (_moneda.ToUpper().Contains("PESOS") & dblTipoCambio == 1)

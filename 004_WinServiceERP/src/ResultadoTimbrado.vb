@@ -36,10 +36,10 @@ Class ResultadoTimbrado
     End Function
 
     Public Function GuardarPDF(ByVal contenido As Byte(), ByVal carpetaPDF As String) As String
-        Dim rutaXMLRecibido As String
+        Dim rutaPDFGenerado As String
         'Guardar el archivo xml en la carpeta
-        rutaXMLRecibido = CombinarArchivo(carpetaPDF, EXTENSION_PDF, contenido)
-        Return rutaXMLRecibido
+        rutaPDFGenerado = CombinarArchivo(carpetaPDF, EXTENSION_PDF, contenido)
+        Return rutaPDFGenerado
 
     End Function
 

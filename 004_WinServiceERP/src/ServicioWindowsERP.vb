@@ -721,7 +721,7 @@ Public Class ServicioWindowsERP
     ''' </summary>
     Private Sub EnviarArchivoCancelacion()
         Dim serv As New CFDIService.Service1
-        Dim archivo_ = File.ReadAllText(_controladorCancelacion.Archivo)
+        Dim contenidoArchivo = File.ReadAllText(_controladorCancelacion.Archivo)
 
         Try
             'Revisar que el archivo tenga la extensión .xml
@@ -733,16 +733,16 @@ Public Class ServicioWindowsERP
             System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf VerificarCertificadoServidor
 
             serv.Url = _configuracion.DireccionServicio
-            Dim resp = serv.CancelarComprobante(archivo_, _configuracion.Usuario, _configuracion.Contrasenia)
+            Dim resp = serv.CancelarComprobante(contenidoArchivo, _configuracion.Usuario, _configuracion.Contrasenia)
 
             ' Base path for the outputs: CarpetaCancelados plus the input name without extension.
             ' Each outcome adds its own suffix to it.
-            Dim tempPdf As String = Path.Combine(_configuracion.CarpetaCancelados, Path.GetFileNameWithoutExtension(_controladorCancelacion.Archivo))
+            Dim rutaCancelado As String = Path.Combine(_configuracion.CarpetaCancelados, Path.GetFileNameWithoutExtension(_controladorCancelacion.Archivo))
 
             If resp.codigo = "OK" Then
                 Trace.WriteLine(DateTime.Now.ToString("dd-MM-yyyy HH:mm:ss") & "El comprobante " & Path.GetFileName(_controladorCancelacion.Archivo) & " ha sido cancelado correctamente.")
                 File.Delete(_controladorCancelacion.Archivo)
-                File.WriteAllText(tempPdf & "_CANCELADO" & ".xml", Text.Encoding.UTF8.GetString(Convert.FromBase64String(resp.xml)))
+                File.WriteAllText(rutaCancelado & "_CANCELADO" & ".xml", Text.Encoding.UTF8.GetString(Convert.FromBase64String(resp.xml)))
 
                 ' The cancelled PDF is queued only when CrearPDFCancelado is on and the reply has
                 ' an addenda.
@@ -764,7 +764,7 @@ Public Class ServicioWindowsERP
                     'Se ha puesto de esta manera ya que al mandar CA09 significa que ya envio una solicitud anterior
                     'debemos eliminar el archivo ya que el acuse que se nos mandará ya se envio
                     File.Delete(_controladorCancelacion.Archivo)
-                    File.WriteAllText(tempPdf & "_SolicitudEnviadaNuevamente" & ".xml", Text.Encoding.UTF8.GetString(Convert.FromBase64String(resp.xml)))
+                    File.WriteAllText(rutaCancelado & "_SolicitudEnviadaNuevamente" & ".xml", Text.Encoding.UTF8.GetString(Convert.FromBase64String(resp.xml)))
                     Trace.WriteLine(DateTime.Now.ToString("dd-MM-yyyy HH:mm:ss - Error: " & resp.codigo & " - " & resp.modulo & "." & resp.mensaje))
                 Else
                     MoverArchivos(_controladorCancelacion.Archivo, Path.Combine(_configuracion.CarpetaErroneos, Path.GetFileName(_controladorCancelacion.Archivo)))
@@ -796,7 +796,7 @@ Public Class ServicioWindowsERP
         ' Known status codes produce a readable _ESTATUS.txt in the cancelled folder. Any other
         ' code is written as an error report.
         Dim serv As New CFDIService.Service1
-        Dim archivo_ As String = IO.File.ReadAllText(_controladorConsulta.Archivo)
+        Dim contenidoArchivo As String = IO.File.ReadAllText(_controladorConsulta.Archivo)
         Dim estatusCancelacion As New Dictionary(Of String, String)
         estatusCancelacion.Add("EC", "Tu solicitud de cancelación aún no ha recibido respuesta por el receptor. Consulta el estatus más tarde.") 'Envio cancelación (EC)
         estatusCancelacion.Add("CA", "Tu solicitud de cancelación ya ha sido aceptada por el receptor. Puedes obtener los archivos xml y pdf mandando nuevamente tu CFDI a la carpeta para cancelar.") 'Cancelado con aceptación (CA)
@@ -815,7 +815,7 @@ Public Class ServicioWindowsERP
             System.Net.ServicePointManager.ServerCertificateValidationCallback = AddressOf VerificarCertificadoServidor
 
             serv.Url = _configuracion.DireccionServicio
-            Dim resp = serv.ConsultarEstatus(archivo_, _configuracion.Usuario, _configuracion.Contrasenia)
+            Dim resp = serv.ConsultarEstatus(contenidoArchivo, _configuracion.Usuario, _configuracion.Contrasenia)
             Trace.WriteLine(DateTime.Now.ToString("dd-MM-yyyy HH:mm:ss") & "El comprobante " & Path.GetFileName(_controladorConsulta.Archivo) & " ha sido consultado correctamente.")
 
             If estatusCancelacion.ContainsKey(resp.codigo) Then
@@ -1005,10 +1005,10 @@ Public Class ServicioWindowsERP
     ''' </summary>
     Private Sub IniciarDescarga()
         Dim delegado_descarga As New System.Threading.ThreadStart(AddressOf Descarga.Descargar)
-        Dim thr__ As New Thread(delegado_descarga)
+        Dim hiloDescarga As New Thread(delegado_descarga)
 
-        If (Not thr__.IsAlive AndAlso Descarga.Contador() > 0) Then
-            thr__.Start()
+        If (Not hiloDescarga.IsAlive AndAlso Descarga.Contador() > 0) Then
+            hiloDescarga.Start()
             Trace.WriteLine(DateTime.Now.ToString("dd/MM/yyyy HH:mm:ss") & " Inicio de descarga de ficheros. " & Descarga.Contador.ToString & " documentos disponibles.")
         End If
     End Sub
